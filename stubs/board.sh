@@ -35,7 +35,8 @@ mkdir -p /SD "$run"
 ip netns list | grep -qw netduino || ip netns add netduino
 ip netns exec netduino ip link set lo up
 mkdir -p /etc/netns/netduino
-echo "127.0.0.1 localhost api.pachube.com thingspeak.com api.thingspeak.com pvoutput.org emoncms.org nist1-ny.ustiming.org nist.time.nosc.us time-a.nist.gov" > /etc/netns/netduino/hosts
+echo "127.0.0.1 localhost api.pachube.com thingspeak.com api.thingspeak.com pvoutput.org emoncms.org nist1-ny.ustiming.org nist.time.nosc.us time-a.nist.gov
+127.0.0.2 time.test" > /etc/netns/netduino/hosts   # time.test: the tests' own time server (tests/Shared)
 : > /etc/netns/netduino/resolv.conf
 if ! { [ -f "$run/services.pid" ] && kill -0 "$(cat "$run/services.pid")" 2>/dev/null; }; then
   services=$(program services)

@@ -24,7 +24,7 @@ Public Module MainClassReadoutP1Poort
     'ThingSpeak.net API key :   field1=Solar levering Nu, field2=Verbruik Nu, field3=Zon Totaal, field4= Verbruik Totaal, field5 = Zon Vandaag, 
     '                           field 6 = Verbruk Vandaag, field7= Gas Vandaag, field8 = Gas Tot , 
     Private Const cnstApiKeyThingSpeak As String = "YOUR_THINGSPEAK_API_KEY"
-    Private Const cnstThingSpeakIP As String = "184.106.153.149"
+    Private Const cnstHostThingSpeak As String = "api.thingspeak.com"
 
     'Cosm volgorde : ElectraConsumedNow,SolarDeliverNow,GasConsumedToday,ElectraConsumedToday,EnergieConsumedHighTarif,EnergieConsumedLowTarif, SolarDeliverHighTarif,SolarDeliverLowTarif, GasConsumedTotal
     Private Const cnstApiKeyCosm As String = "YOUR_COSM_API_KEY"
@@ -64,6 +64,7 @@ Public Module MainClassReadoutP1Poort
 
         Do
             If System.DateTime.Now > dtTodayOfTheLog Then
+                WriteToSDcard()
                 dtTodayOfTheLog = Date.Now.AddMinutes(cnstWriteToSDcardIntervalInMinutes)
             End If
             System.Threading.Thread.Sleep(cnstSendToLoggingServersIntervalInMilliSeconds)
@@ -127,10 +128,10 @@ Public Module MainClassReadoutP1Poort
                     strHeader = "POST /update HTTP/1.1" & ControlChars.Lf & _
                                 "Host: api.thingspeak.com" & ControlChars.Lf & _
                                 "Connection: close" & vbLf & _
-                                "X-THINGSPEAKAPIKEY: YOUR_THINGSPEAK_API_KEY" & ControlChars.Lf & _
+                                "X-THINGSPEAKAPIKEY: " & cnstApiKeyThingSpeak & ControlChars.Lf & _
                                 "Content-Type: application/x-www-form-urlencoded" & vbLf
 
-                    skt = Connect(cnstThingSpeakIP)
+                    skt = Connect(cnstHostThingSpeak)
                     SendRequestToThingSpeak(skt, strHeader & _
                                             "Content-Length: " & (SBPostData.Length) & ControlChars.Lf & ControlChars.Lf & SBPostData.ToString)
                     skt.Close()
@@ -306,6 +307,7 @@ Public Module MainClassReadoutP1Poort
                 P1Historic.GasToday = p1Now.ConsumedGas
             End If
             p1Now.LastTimeReceivedTelegram = System.DateTime.Now
+            DispVars()
         Catch ex As Exception
         End Try
     End Sub

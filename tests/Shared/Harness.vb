@@ -140,3 +140,29 @@ Public Module Meter
         "0-1:24.3.0(121216110000)(00)(60)(1)(0-1:24.2.1)(m3)" & vbCrLf & "(03456.789)" & vbCrLf &
         "0-1:24.4.0(1)" & vbCrLf & "!" & vbCrLf
 End Module
+
+Public Module TimeServer
+    ''' <summary>
+    ''' What a program's SetNetduinoTime.NTPTime makes of the given UTC time, answered by a time
+    ''' server of the test's own at time.test (127.0.0.2, port 123).
+    ''' </summary>
+    Public Function LocalTimeFor(ByVal program As Type, ByVal utc As DateTime) As DateTime
+        Using udp As New Net.Sockets.UdpClient(New Net.IPEndPoint(Net.IPAddress.Parse("127.0.0.2"), 123))
+            Dim answer As New Threading.Thread(
+                Sub()
+                    Dim caller As New Net.IPEndPoint(Net.IPAddress.Any, 0)
+                    udp.Receive(caller)
+                    Dim reply(47) As Byte
+                    Dim seconds As Long = CLng((utc - New DateTime(1900, 1, 1)).TotalSeconds)
+                    For i As Integer = 0 To 3
+                        reply(40 + i) = CByte((seconds >> (24 - 8 * i)) And &HFF)
+                    Next
+                    udp.Send(reply, 48, caller)
+                End Sub)
+            answer.Start()
+            Dim result As Object = Invoke(program.GetNestedType("SetNetduinoTime"), Nothing, "NTPTime", "time.test")
+            answer.Join()
+            Return CDate(result)
+        End Using
+    End Function
+End Module
