@@ -25,7 +25,7 @@ Namespace NetduinoPlusApplication1.P1Poort
         Private Const cnstSIDPVoutput As String = "YOUR_PVOUTPUT_SYSTEM_ID"
 
         Private Const cnstApiKeyThingSpeak As String = "YOUR_THINGSPEAK_API_KEY"
-        Private Const cnstThingSpeakIP As String = "184.106.153.149"
+        Private Const cnstHostThingSpeak As String = "api.thingspeak.com"
 
         Private Const cnstApiKeyCosm As String = "YOUR_COSM_API_KEY"
         Private Const cnstFeedIdCosm As String = "YOUR_COSM_FEED_ID"
@@ -155,8 +155,8 @@ Namespace NetduinoPlusApplication1.P1Poort
                         strContent.Append("&field8=" + p1Now.ConsumedGas.ToString(cnstDecimals))
 
 
-                        Dim strRequest As String = "POST /update HTTP/1.1" + vbLf + "Host: api.thingspeak.com" + vbLf + "Connection: close" + vbLf + "X-THINGSPEAKAPIKEY: YOUR_THINGSPEAK_API_KEY" + vbLf + "Content-Type: application/x-www-form-urlencoded" + vbLf
-                        Dim sktClient As Socket = Connect(cnstThingSpeakIP)
+                        Dim strRequest As String = "POST /update HTTP/1.1" + vbLf + "Host: api.thingspeak.com" + vbLf + "Connection: close" + vbLf + "X-THINGSPEAKAPIKEY: " + cnstApiKeyThingSpeak + vbLf + "Content-Type: application/x-www-form-urlencoded" + vbLf
+                        Dim sktClient As Socket = Connect(cnstHostThingSpeak)
                         SendRequestToThingSpeak(sktClient, strRequest + "Content-Length: " + strContent.Length.ToString + vbLf + vbLf + strContent.ToString())
                         sktClient.Close()
                         Exit Select
