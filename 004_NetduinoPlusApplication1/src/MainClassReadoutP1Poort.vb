@@ -10,6 +10,7 @@ Imports System.Threading
 
 Public Module MainClassReadoutP1Poort
     Public Server As New WebServer()
+    Public ReadSerialPoortP1 As New ReadSerialP1poort()
     Public sbTelegram As New System.Text.StringBuilder
     Public P1Historic As P1Historic
     Public p1Now As P1DecodedTelegramFields
@@ -136,6 +137,7 @@ Public Module MainClassReadoutP1Poort
         Debug.Print("Current Date, Time from time server: " & DateTime.Now.ToString)
         Dim NextTimeToWriteToSDcard As DateTime = DateTime.Now.AddSeconds(mWriteToSDcardIntervalInSeconds)
         Try
+            ReadSerialPoortP1.Start()
         Catch ex As Exception
             Debug.Print("SerialPort error :  " & ex.Message.ToString)
         End Try

@@ -168,7 +168,8 @@ Public Class P1PoortRuleTests
         Using board As New RunningBoard("002-p1poort")
             Assert.True(board.WaitFor("LOCAL IP:", 60), board.Output)
             Web(8080, "netduino:reboot")
-            Assert.True(board.WaitFor("Board restarts" & vbLf & "Board clock set to", 30), board.Output)
+            Assert.True(board.WaitFor("Board restarts", 10), board.Output)
+            Assert.True(board.WaitFor("Board clock set to", 30, times:=2), board.Output)
         End Using
     End Sub
 

@@ -96,7 +96,7 @@ Public Class Reboot003Tests
             Assert.True(board.WaitFor("LOCAL IP:", 60), board.Output)
             Web(61234, "netduino:reboot")
             Assert.True(board.WaitFor("Board restarts", 10), board.Output)
-            Assert.True(board.WaitFor("Board restarts" & vbLf & "Board clock set to", 30), board.Output)
+            Assert.True(board.WaitFor("Board clock set to", 30, times:=2), board.Output)
         End Using
     End Sub
 End Class

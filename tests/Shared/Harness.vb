@@ -98,10 +98,10 @@ Public Class RunningBoard
         End Get
     End Property
 
-    ''' <summary>Waits until the program has printed the text; False when it has not in time.</summary>
-    Public Function WaitFor(ByVal text As String, ByVal seconds As Integer) As Boolean
+    ''' <summary>Waits until the program has printed the text (so many times); False when it has not in time.</summary>
+    Public Function WaitFor(ByVal text As String, ByVal seconds As Integer, Optional ByVal times As Integer = 1) As Boolean
         Dim until As DateTime = DateTime.Now.AddSeconds(seconds)
-        While Not Output.Contains(text)
+        While Output.Split(New String() {text}, StringSplitOptions.None).Length <= times
             If DateTime.Now > until Then Return False
             Threading.Thread.Sleep(200)
         End While

@@ -130,10 +130,10 @@ Public Class ReadSerialP1poort
                         Case eP1.CurrentElectricityTariff
                             intEndPos = strValue.IndexOf(")")
                             If intEndPos <> -1 Then
-                                ' A tariff of 1 maps to high; any other number maps to low. A
+                                ' A tariff of 1 maps to low; any other number maps to high. A
                                 ' non-numeric value throws, which ends the whole parse for this
                                 ' telegram.
-                                MainClassReadoutP1Poort.p1Now.CurrentElectricityTariff = If(CInt(strValue.Substring(0, intEndPos)) = 1, ElectricityTariff.HighTariff, ElectricityTariff.LowTariff)
+                                MainClassReadoutP1Poort.p1Now.CurrentElectricityTariff = If(CInt(strValue.Substring(0, intEndPos)) = 1, ElectricityTariff.Low, ElectricityTariff.High)
                             End If
                         Case eP1.CurrentPowerConsumption, eP1.CurrentSolarDelivery
                             intEndPos = strValue.ToLower.IndexOf("*kw)")
@@ -177,19 +177,7 @@ Public Class ReadSerialP1poort
                 MainClassReadoutP1Poort.P1Historic.GasToday = MainClassReadoutP1Poort.p1Now.ConsumedGas
 
                 ' reinitialize pulses
-                MainClassReadoutP1Poort.PulsePinD13.PulsesCount = 0
-                ' check if there is a backup from eerui.dat
-                Try
-                    ' The marker file exists only after a storage-triggered restart. Deleting it
-                    ' makes the reload happen once. If the load throws, the file stays but no
-                    ' retry happens until the next boot.
-                    If System.IO.File.Exists("\sd\ResetNeeded.rst") Then
-                        MainClassReadoutP1Poort.LoadMemoryfromFile()
-                        System.IO.File.Delete("\sd\ResetNeeded.rst")
-
-                    End If
-                Catch ex As Exception
-                End Try
+                MainClassReadoutP1Poort.soPulseMeter.intPulseCount = 0
             End If
             ' This is reached only when nothing above threw, so a failed parse leaves the
             ' last-received time unchanged.
