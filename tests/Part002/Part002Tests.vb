@@ -4,11 +4,6 @@ Imports Monitoring = NetduinoP1Monitoring.MainClassReadoutP1Poort
 
 Public Module Programs002
     Public ReadOnly P1Poort As Type = Type.GetType("NetduinoPlusApplication1.P1Poort.MainClassReadoutP1Poort, P1Poort", True)
-
-    Public Function ClockOffsetInHours(ByVal output As String) As Double
-        Dim printed As String = output.Split(New String() {"Board clock set to "}, StringSplitOptions.None)(1).Substring(0, 19)
-        Return Math.Round((DateTime.ParseExact(printed, "yyyy-MM-dd HH:mm:ss", Nothing) - DateTime.UtcNow).TotalHours)
-    End Function
 End Module
 
 Public Class NetduinoP1MonitoringTests
@@ -18,7 +13,7 @@ Public Class NetduinoP1MonitoringTests
             Dim started As DateTime = DateTime.Now
             Assert.True(board.WaitFor("Board clock set to", 30), board.Output)
             Assert.True((DateTime.Now - started).TotalSeconds >= 4)
-            Assert.Contains(ClockOffsetInHours(board.Output), {1.0, 2.0})
+            Assert.Contains(board.ClockOffsetInHours(), {1.0, 2.0})
         End Using
     End Sub
 
@@ -105,11 +100,12 @@ Public Class P1PoortTests
     <Fact>
     Public Sub PulsesOnD10AreCountedWithTheWattsSinceTheLastOne()
         Assert.InRange(Watts, 800, 900)
+        Assert.Contains("PulseCount1" & vbLf & "Wattage0" & vbLf, P.Board.Output)
     End Sub
 
     <Fact>
     Public Sub ClockIsSetFromTheTimeServer()
-        Assert.Contains(ClockOffsetInHours(P.Board.Output), {1.0, 2.0})
+        Assert.Contains(P.Board.ClockOffsetInHours(), {1.0, 2.0})
     End Sub
 
     <Fact>
@@ -165,12 +161,7 @@ End Class
 Public Class P1PoortRuleTests
     <Fact>
     Public Sub RebootCommandRestartsTheBoard()
-        Using board As New RunningBoard("002-p1poort")
-            Assert.True(board.WaitFor("LOCAL IP:", 60), board.Output)
-            Web(8080, "netduino:reboot")
-            Assert.True(board.WaitFor("Board restarts", 10), board.Output)
-            Assert.True(board.WaitFor("Board clock set to", 30, times:=2), board.Output)
-        End Using
+        RunningBoard.AssertRebootRestarts("002-p1poort", 8080)
     End Sub
 
     <Fact>

@@ -42,9 +42,7 @@ Public Class RunningProgram003Tests
 
     <Fact>
     Public Sub ClockIsSetFromTheTimeServerAsDutchTime()
-        Dim printed As String = P.Board.Output.Split(New String() {"Board clock set to "}, StringSplitOptions.None)(1).Substring(0, 19)
-        Dim offset As Double = (DateTime.ParseExact(printed, "yyyy-MM-dd HH:mm:ss", Nothing) - DateTime.UtcNow).TotalHours
-        Assert.Contains(Math.Round(offset), {1.0, 2.0})
+        Assert.Contains(P.Board.ClockOffsetInHours(), {1.0, 2.0})
     End Sub
 
     <Fact>
@@ -92,12 +90,7 @@ End Class
 Public Class Reboot003Tests
     <Fact>
     Public Sub RebootCommandRestartsTheBoard()
-        Using board As New RunningBoard("003")
-            Assert.True(board.WaitFor("LOCAL IP:", 60), board.Output)
-            Web(61234, "netduino:reboot")
-            Assert.True(board.WaitFor("Board restarts", 10), board.Output)
-            Assert.True(board.WaitFor("Board clock set to", 30, times:=2), board.Output)
-        End Using
+        RunningBoard.AssertRebootRestarts("003", 61234)
     End Sub
 End Class
 

@@ -62,8 +62,7 @@ Public Class RunningProgram004Tests
 
     <Fact>
     Public Sub ClockIsSetFromTheTimeServer()
-        Dim printed As String = P.Board.Output.Split(New String() {"Board clock set to "}, StringSplitOptions.None)(1).Substring(0, 19)
-        Assert.Contains(Math.Round((DateTime.ParseExact(printed, "yyyy-MM-dd HH:mm:ss", Nothing) - DateTime.UtcNow).TotalHours), {1.0, 2.0})
+        Assert.Contains(P.Board.ClockOffsetInHours(), {1.0, 2.0})
     End Sub
 
     <Fact>
@@ -117,13 +116,7 @@ Public Class Rules004Tests
 
     <Fact>
     Public Sub RebootCommandRestartsTheBoard()
-        Using board As New RunningBoard("004")
-            Assert.True(board.WaitFor("LOCAL IP:", 60), board.Output)
-            Web(61234, "your_password_here")
-            Web(61234, "netduino:reboot")
-            Assert.True(board.WaitFor("Board restarts", 10), board.Output)
-            Assert.True(board.WaitFor("Board clock set to", 30, times:=2), board.Output)
-        End Using
+        RunningBoard.AssertRebootRestarts("004", 61234, "your_password_here")
     End Sub
 
     <Fact>

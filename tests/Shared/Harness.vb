@@ -108,6 +108,25 @@ Public Class RunningBoard
         Return True
     End Function
 
+    ''' <summary>The hours between the time the board clock was first set to and UTC now, rounded.</summary>
+    Public Function ClockOffsetInHours() As Double
+        Dim printed As String = Output.Split(New String() {"Board clock set to "}, StringSplitOptions.None)(1).Substring(0, 19)
+        Return Math.Round((DateTime.ParseExact(printed, "yyyy-MM-dd HH:mm:ss", Nothing) - DateTime.UtcNow).TotalHours)
+    End Function
+
+    ''' <summary>After the web command netduino:reboot, the board restarts and the program starts again.</summary>
+    Public Shared Sub AssertRebootRestarts(ByVal part As String, ByVal port As Integer, ByVal ParamArray before() As String)
+        Using board As New RunningBoard(part)
+            Assert.True(board.WaitFor("LOCAL IP:", 60), board.Output)
+            For Each command As String In before
+                Web(port, command)
+            Next
+            Web(port, "netduino:reboot")
+            Assert.True(board.WaitFor("Board restarts", 10), board.Output)
+            Assert.True(board.WaitFor("Board clock set to", 30, times:=2), board.Output)
+        End Using
+    End Sub
+
     ''' <summary>A line of what the board senses: "pin" or "pin=value".</summary>
     Public Sub Sense(ByVal line As String)
         m_Process.StandardInput.WriteLine(line)

@@ -98,7 +98,7 @@ Namespace NetduinoPlusApplication1.P1Poort
         End Sub
 
         Private Sub PulseCounter()
-            Static dtimePreviousPulse As Date = DateTime.Now()
+            Static dtimePreviousPulse As Date = DateTime.Now().AddHours(-1)
             Try
                 soPulseMeter.intPulseCount += 1
 
