@@ -51,10 +51,6 @@ Public Module Harness
         Return program.GetField(name, BindingFlags.Static Or BindingFlags.Public Or BindingFlags.NonPublic).GetValue(Nothing)
     End Function
 
-    Public Sub SetField(ByVal program As Type, ByVal name As String, ByVal value As Object)
-        program.GetField(name, BindingFlags.Static Or BindingFlags.Public Or BindingFlags.NonPublic).SetValue(Nothing, value)
-    End Sub
-
     Public Function Invoke(ByVal owner As Type, ByVal target As Object, ByVal name As String, ByVal ParamArray args() As Object) As Object
         Dim flags As BindingFlags = BindingFlags.Public Or BindingFlags.NonPublic Or If(target Is Nothing, BindingFlags.Static, BindingFlags.Instance)
         Try
