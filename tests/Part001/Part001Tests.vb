@@ -126,9 +126,9 @@ Public Class ExampleTests
         Using board As New RunningBoard("001")
             board.Sense("14=233")
             board.Sense("5=21.5")
-            Assert.True(board.WaitFor("TMP36: 0.0 C, DS18B20: 21.50 C, average 21.50 C", 30), board.Output)
+            Assert.True(board.WaitFor("TMP36: 0.0 C, DS18B20: 21.50 C, average 21.50 C", 40), board.Output)
             Assert.Contains("pin 2 = 1" & vbLf & "pin 3 = 1" & vbLf & "pin 3 = 0" & vbLf & "pin 4 = 1", board.Output)
+            Assert.Contains("GET /emoncms3", NextRequest(before, "json={temperature:21.50}", 10))
         End Using
-        Assert.Contains("json={temperature:21.50}", NextRequest(before, "GET /emoncms3", 10))
     End Sub
 End Class

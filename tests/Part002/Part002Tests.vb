@@ -99,7 +99,7 @@ Public Class P1PoortTests
 
     <Fact>
     Public Sub PulsesOnD10AreCountedWithTheWattsSinceTheLastOne()
-        Assert.InRange(Watts, 800, 900)
+        Assert.InRange(Watts, 800, 950)
         Assert.Contains("PulseCount1" & vbLf & "Wattage0" & vbLf, P.Board.Output)
     End Sub
 

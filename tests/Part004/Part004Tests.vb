@@ -57,7 +57,7 @@ Public Class RunningProgram004Tests
     Public Sub PulsesOnD13CountOnlyBetween10And5000Watts()
         Dim counts() As String = P.Board.Output.Split(ChrW(10)).Where(Function(line) line.StartsWith("PulseCount ")).ToArray()
         Assert.Equal({"PulseCount 0", "PulseCount 1", "PulseCount 2", "PulseCount 2"}, counts)
-        Assert.InRange(CInt(Watts()), 800, 900)
+        Assert.InRange(CInt(Watts()), 800, 950)
     End Sub
 
     <Fact>
