@@ -6,16 +6,8 @@ Public Class RegisterTests
 
     ''' <summary>The bits that one Write shifts out, most significant first, each read at its rising clock.</summary>
     Private Shared Function Shifted(ByVal output As Integer, ByVal state As Boolean) As String
-        Dim saved As TextWriter = Console.Out
-        Dim printed As New StringWriter()
-        Console.SetOut(printed)
-        Try
-            Register.Write(output, state)
-        Finally
-            Console.SetOut(saved)
-        End Try
         Dim bits As String = "", data As String = "", shown As String = ""
-        For Each line As String In printed.ToString().Split(ChrW(10))
+        For Each line As String In Printed(Sub() Register.Write(output, state)).Split(ChrW(10))
             If line.StartsWith("pin 22 = ") Then data = line.Substring(9, 1)
             If line = "pin 23 = 1" Then bits &= data
             If line.StartsWith("pin 24 = ") Then shown &= line.Substring(9, 1)

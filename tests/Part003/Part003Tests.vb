@@ -97,18 +97,6 @@ End Class
 Public Class Rules003Tests
     Private Shared ReadOnly Program As Type = GetType(MainClassReadoutP1Poort)
 
-    Private Shared Function Printed(ByVal action As Action) As String
-        Dim saved As TextWriter = Console.Out
-        Dim captured As New StringWriter()
-        Console.SetOut(captured)
-        Try
-            action()
-        Finally
-            Console.SetOut(saved)
-        End Try
-        Return captured.ToString()
-    End Function
-
     <Fact>
     Public Sub DecodeFillsTheMeterValuesAndPrintsThem()
         Dim shown As String = Printed(Sub() Invoke(Program, Nothing, "DecodeTelegram", Telegram))

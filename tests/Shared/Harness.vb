@@ -47,6 +47,19 @@ Public Module Harness
         End Using
     End Function
 
+    ''' <summary>What the action prints on standard output.</summary>
+    Public Function Printed(ByVal action As Action) As String
+        Dim saved As TextWriter = Console.Out
+        Dim captured As New StringWriter()
+        Console.SetOut(captured)
+        Try
+            action()
+        Finally
+            Console.SetOut(saved)
+        End Try
+        Return captured.ToString()
+    End Function
+
     Public Function Field(ByVal program As Type, ByVal name As String) As Object
         Return program.GetField(name, BindingFlags.Static Or BindingFlags.Public Or BindingFlags.NonPublic).GetValue(Nothing)
     End Function
