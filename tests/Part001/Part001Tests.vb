@@ -4,13 +4,14 @@ Imports NetduinoMonitoring
 Public Class RegisterTests
     Private Shared ReadOnly Register As New MultiOutputPorts.IC(CType(22, Cpu.Pin), CType(23, Cpu.Pin), CType(24, Cpu.Pin))
 
-    ''' <summary>The bits that one Write shifts out, most significant first, each read at its rising clock.</summary>
-    Private Shared Function Shifted(ByVal output As Integer, ByVal state As Boolean) As String
+    ''' <summary>The bits that one Write shifts out, most significant first, each read at its rising clock (a chip on pins 22 to 24, or 25 to 27).</summary>
+    Private Shared Function Shifted(ByVal output As Integer, ByVal state As Boolean, Optional ByVal chip As MultiOutputPorts.IC = Nothing, Optional ByVal pin As Integer = 22) As String
         Dim bits As String = "", data As String = "", shown As String = ""
-        For Each line As String In Printed(Sub() Register.Write(output, state)).Split(ChrW(10))
-            If line.StartsWith("pin 22 = ") Then data = line.Substring(9, 1)
-            If line = "pin 23 = 1" Then bits &= data
-            If line.StartsWith("pin 24 = ") Then shown &= line.Substring(9, 1)
+        Dim target As MultiOutputPorts.IC = If(chip, Register)
+        For Each line As String In Printed(Sub() target.Write(output, state)).Split(ChrW(10))
+            If line.StartsWith("pin " & pin & " = ") Then data = line.Substring(9, 1)
+            If line = "pin " & pin + 1 & " = 1" Then bits &= data
+            If line.StartsWith("pin " & pin + 2 & " = ") Then shown &= line.Substring(9, 1)
         Next
         Assert.Equal("01", shown)
         Return bits
@@ -34,6 +35,17 @@ Public Class RegisterTests
         Assert.Equal("01110111", Shifted(3, False))
         Assert.Equal("11110111", Shifted(7, True))
         Assert.Equal("11110110", Shifted(0, False))
+    End Sub
+
+    <Fact>
+    Public Sub EachChipDrivesItsOwnPinsWithItsOwnBits()
+        Dim second As New MultiOutputPorts.IC(CType(25, Cpu.Pin), CType(26, Cpu.Pin), CType(27, Cpu.Pin))
+        For i As Integer = 0 To 7
+            Shifted(i, False)
+        Next
+        Assert.Equal("00000010", Shifted(1, True, second, 25))
+        Assert.Equal("00100000", Shifted(5, True))
+        Assert.Equal("00000011", Shifted(0, True, second, 25))
     End Sub
 End Class
 
@@ -95,7 +107,7 @@ Public Class ProviderTests
     Public Sub PvOutputGetsTheDataAsV2()
         Dim request As String = Sent(Providers.PVOutput, "1234", "SID9", "pvkey1")
         Assert.Contains("GET /service/r2/addstatus.jsp?key=pvkey1&sid=SID9&d=" & DateTime.Now.ToString("yyyyMMdd") & "&t=", request)
-        Assert.Contains("&v2=1234" & vbCrLf & "Host: pvoutput.org" & vbCrLf & vbCrLf, request)
+        Assert.Contains("&v2=1234 HTTP/1.1" & vbCrLf & "Host: pvoutput.org" & vbCrLf & vbCrLf, request)
     End Sub
 
     <Fact>
@@ -106,7 +118,7 @@ Public Class ProviderTests
         Assert.Contains("POST /update HTTP/1.1" & vbLf & "Host: api.thingspeak.com" & vbLf & "Connection: close" & vbLf & "X-THINGSPEAKAPIKEY: tskey1" & vbLf &
                         "Content-Type: application/x-www-form-urlencoded" & vbLf & "Content-Length: 17" & vbLf & vbLf & "field1=5&field2=6",
                         Sent(Providers.ThingSpeak, "field1=5&field2=6", "", "tskey1"))
-        Assert.Contains("GET /emoncms3/api/post?apikey=oemkey1&json={power:250}" & vbLf & "Host: emoncms.org",
+        Assert.Contains("GET /emoncms3/api/post?apikey=oemkey1&json={power:250} HTTP/1.1" & vbCrLf & "Host: emoncms.org" & vbCrLf & vbCrLf,
                         Sent(Providers.OpenEnergyMonitor, "power:250", "", "oemkey1"))
     End Sub
 End Class

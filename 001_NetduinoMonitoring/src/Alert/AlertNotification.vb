@@ -124,6 +124,7 @@ Public Class AlertNotification
                                      "To: """" <>" & vbCr & vbLf & vbCr & vbLf & _
                                      Content & vbCr & vbLf & "." & vbCr & vbLf
 
+        Try
         server.Connect(sender)
         server.Send(Text.Encoding.UTF8.GetBytes("HELO " & vbCr & vbLf))
         ' Server replies are never read. These 200 ms pauses only space the commands, about 1.2
@@ -139,7 +140,9 @@ Public Class AlertNotification
         Threading.Thread.Sleep(200)
         server.Send(Text.Encoding.UTF8.GetBytes("QUIT" & vbCr & vbLf))
         Threading.Thread.Sleep(200)
+        Finally
         server.Close()
+        End Try
     End Sub
 
     ''' <summary>

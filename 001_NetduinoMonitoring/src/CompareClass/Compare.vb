@@ -11,6 +11,7 @@ Namespace CompareClass
 	Public Class Compare
 
 		Dim CompareThread As Thread = Nothing
+		Dim PinPorts As New System.Collections.Hashtable ' One port a board pin, reused on every pass
 
 		Public Sub New()
 			CompareThread = New Thread(AddressOf Me.Compare_Values)
@@ -88,7 +89,9 @@ Namespace CompareClass
 			' A string containing "D" is a board pin whose number follows the first character;
 			' "D5" uses NetduinoPins(5).
 			If strPIN.IndexOf("D") > -1 Then
-				Dim POut As New OutputPort(MainClassReadoutP1Poort.NetduinoPins(CInt(strPIN.Substring(1))), False)
+				Dim intPin As Integer = CInt(strPIN.Substring(1))
+				If PinPorts(intPin) Is Nothing Then PinPorts(intPin) = New OutputPort(MainClassReadoutP1Poort.NetduinoPins(intPin), False)
+				Dim POut As OutputPort = PinPorts(intPin)
 				POut.Write(action)
 			ElseIf strPIN.IndexOf("IC") > -1 Then
 				Debug.Print("IC  " + strPIN.Substring(strPIN.IndexOf("(") + 1, 1))

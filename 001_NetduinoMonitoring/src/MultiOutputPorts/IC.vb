@@ -9,9 +9,9 @@ Namespace MultiOutputPorts
         ' Clock -> sck to SHCP         - shift register clock input
         ' Latch - > rck=latch to STcp   - storage register clock input
 
-        Private Shared m_data As OutputPort
-        Private Shared m_clock As OutputPort
-        Private Shared m_latch As OutputPort
+        Private m_data As OutputPort
+        Private m_clock As OutputPort
+        Private m_latch As OutputPort
 
 
         Private m_pin As Cpu.Pin
@@ -22,19 +22,18 @@ Namespace MultiOutputPorts
         ''' </summary>
         Private Shared masks() As Integer = {254, 253, 251, 247, 239, 223, 191, 127}
         ' saved state
-        Private Shared OutputState As Integer
+        Private OutputState As Integer
 
 
         Sub New(ByVal dataPin As Cpu.Pin, ByVal clockPin As Cpu.Pin, ByVal latchPin As Cpu.Pin)
 
-            ' The ports and OutputState are Shared. A second instance replaces the ports for all
-            ' instances and keeps the common bit state.
+            ' Each chip has its own ports and bit state.
             m_data = New OutputPort(dataPin, False)
             m_clock = New OutputPort(clockPin, False)
             m_latch = New OutputPort(latchPin, False)
         End Sub
 
-        Private Shared Sub updateOutputD(value1 As Integer)
+        Private Sub updateOutputD(value1 As Integer)
             Dim b As Integer
             ' Latch low while shifting keeps the outputs steady. The rising latch copies all eight
             ' bits at once.

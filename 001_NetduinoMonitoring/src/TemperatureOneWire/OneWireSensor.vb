@@ -61,6 +61,7 @@ Namespace TemperatureOneWire
 
             Try
                 While (True)
+                    Try
 
                     ' Skip ROM addresses every device on the bus at once. The scratchpad may only
                     ' be read after the conversion wait.
@@ -101,6 +102,9 @@ Namespace TemperatureOneWire
                         Next
                     End If
                     HisData(0) = RawData
+                    Catch ex As Exception
+                        RawData = UnknownValue
+                    End Try
 
                     ' With the 750 ms conversion wait, one loop takes 10 s.
                     Threading.Thread.Sleep(9250)

@@ -80,13 +80,16 @@ Public Class SendToProviders
                     Debug.Print(m_FeedID_or_SID)
                     Debug.Print(m_DataToSend)
                     ' Date and time come from the board clock, so that clock must be set.
-                    m_Host.SendTo(Encoding.UTF8.GetBytes("GET /service/r2/addstatus.jsp?key=" & m_ApiKey & "&sid=" & m_FeedID_or_SID & "&d=" & DateTime.Now.ToString("yyyyMMdd") & "&t=" & DateTime.Now.ToString("HH:mm") & "&v2=" & m_DataToSend & vbCrLf & "Host: pvoutput.org" & vbCrLf & vbCrLf), endPoint)
+                    m_Host.SendTo(Encoding.UTF8.GetBytes("GET /service/r2/addstatus.jsp?key=" & m_ApiKey & "&sid=" & m_FeedID_or_SID & "&d=" & DateTime.Now.ToString("yyyyMMdd") & "&t=" & DateTime.Now.ToString("HH:mm") & "&v2=" & m_DataToSend & " HTTP/1.1" & vbCrLf & "Host: pvoutput.org" & vbCrLf & vbCrLf), endPoint)
+                    m_Host.Poll(500000, SelectMode.SelectRead)
                 Case Providers.OpenEnergyMonitor
-                    m_Host.SendTo(Encoding.UTF8.GetBytes("GET /emoncms3/api/post?apikey=" & m_ApiKey & "&json={" & m_DataToSend & "}" & vbLf & "Host: emoncms.org"), endPoint)
+                    m_Host.SendTo(Encoding.UTF8.GetBytes("GET /emoncms3/api/post?apikey=" & m_ApiKey & "&json={" & m_DataToSend & "} HTTP/1.1" & vbCrLf & "Host: emoncms.org" & vbCrLf & vbCrLf), endPoint)
+                    m_Host.Poll(500000, SelectMode.SelectRead)
             End Select
             m_Host.Close()
             Debug.Print("Oké, stil connection")
         Catch ex As Exception
+            If m_Host IsNot Nothing Then m_Host.Close()
         End Try
         ' Reached whether the send succeeded or failed, because the exception is swallowed above.
         m_SendingData = False
