@@ -49,15 +49,15 @@ Public Class NetduinoP1MonitoringTests
     End Sub
 
     <Fact>
-    Public Sub SummerTimeStartsAndEndsOnTheLastSundaysAt2Utc()
+    Public Sub SummerTimeStartsAndEndsOnTheLastSundaysAt1Utc()
         For Each program As Type In {GetType(Monitoring), P1Poort}
             Assert.Equal(New DateTime(2026, 1, 15, 13, 0, 0), LocalTimeFor(program, New DateTime(2026, 1, 15, 12, 0, 0)))
             Assert.Equal(New DateTime(2026, 7, 15, 14, 0, 0), LocalTimeFor(program, New DateTime(2026, 7, 15, 12, 0, 0)))
             Assert.Equal(New DateTime(2026, 3, 28, 23, 0, 0), LocalTimeFor(program, New DateTime(2026, 3, 28, 22, 0, 0)))
-            Assert.Equal(New DateTime(2026, 3, 29, 2, 59, 0), LocalTimeFor(program, New DateTime(2026, 3, 29, 1, 59, 0)))
-            Assert.Equal(New DateTime(2026, 3, 29, 4, 0, 0), LocalTimeFor(program, New DateTime(2026, 3, 29, 2, 0, 0)))
-            Assert.Equal(New DateTime(2026, 10, 25, 3, 59, 0), LocalTimeFor(program, New DateTime(2026, 10, 25, 1, 59, 0)))
-            Assert.Equal(New DateTime(2026, 10, 25, 3, 0, 0), LocalTimeFor(program, New DateTime(2026, 10, 25, 2, 0, 0)))
+            Assert.Equal(New DateTime(2026, 3, 29, 1, 59, 0), LocalTimeFor(program, New DateTime(2026, 3, 29, 0, 59, 0)))
+            Assert.Equal(New DateTime(2026, 3, 29, 3, 0, 0), LocalTimeFor(program, New DateTime(2026, 3, 29, 1, 0, 0)))
+            Assert.Equal(New DateTime(2026, 10, 25, 2, 59, 0), LocalTimeFor(program, New DateTime(2026, 10, 25, 0, 59, 0)))
+            Assert.Equal(New DateTime(2026, 10, 25, 2, 0, 0), LocalTimeFor(program, New DateTime(2026, 10, 25, 1, 0, 0)))
             Assert.Equal(New DateTime(2026, 10, 24, 14, 0, 0), LocalTimeFor(program, New DateTime(2026, 10, 24, 12, 0, 0)))
         Next
     End Sub
@@ -126,7 +126,7 @@ Public Class P1PoortTests
         Assert.Contains("&field5=0.00&field6=0.00&field7=0.00&field8=3456.79", thingSpeak)
         Dim pvOutput As String = NextRequest(P.LogStart, "GET /service/r2/addstatus.jsp", 45)
         Assert.Contains("?key=YOUR_PVOUTPUT_API_KEY&sid=YOUR_PVOUTPUT_SYSTEM_ID&d=" & DateTime.Now.ToString("yyyyMMdd") & "&t=", pvOutput)
-        Assert.Contains("&v1=1&v2=" & Watts & vbCrLf & "Host: pvoutput.org", pvOutput)
+        Assert.Contains("&v1=1&v2=" & Watts & " HTTP/1.1" & vbCrLf & "Host: pvoutput.org", pvOutput)
         Dim cosm As String = NextRequest(P.LogStart, "PUT /v2/feeds/YOUR_COSM_FEED_ID.csv HTTP/1.1", 45)
         Assert.Contains("ElectraConsumedNow,1250" & vbCrLf & "SolarDeliverNow,500" & vbCrLf & "GasConsumedToday,0.00" & vbCrLf, cosm)
         Assert.Contains("SolarDeliverToday,0.00" & vbCrLf & "SolarWattNow," & Watts & vbCrLf & "Solar_KWH_Today,0.00", cosm)
@@ -145,6 +145,9 @@ Public Class P1PoortTests
         Assert.Contains(""",""field2"":""358.02"",""field4"":""3456.79""}", gauge)
         Assert.Contains("web002.txt<br />", Web(8080, "directory"))
         Assert.EndsWith("Content-Length: 5" & vbCrLf & "Connection: close" & vbCrLf & vbCrLf & "hello", Web(8080, "download:web002.txt"))
+        Assert.Contains("Pass correct, 5 minutes remaining", Web(8080, "your_password_here"))
+        Assert.Contains("Pass Needed", Web(8080, "delete:web002.txt", "127.0.0.2"))
+        Assert.True(File.Exists("/SD/web002.txt"))
         Assert.Contains("File Delete: \sd\web002.txt", Web(8080, "delete:web002.txt"))
         Assert.False(File.Exists("/SD/web002.txt"))
     End Sub
@@ -152,6 +155,7 @@ Public Class P1PoortTests
     <Fact>
     Public Sub PathsWithTwoDotsAreRefused()
         File.WriteAllText("/tmp/outside002.txt", "keep")
+        Web(8080, "your_password_here")
         Assert.Equal("", Web(8080, "download:../../tmp/outside002.txt"))
         Assert.Equal("", Web(8080, "delete:/sd/../tmp/outside002.txt"))
         Assert.True(File.Exists("/tmp/outside002.txt"))

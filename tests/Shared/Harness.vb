@@ -35,9 +35,10 @@ Public Module Harness
         Return ""
     End Function
 
-    ''' <summary>One request to a program's web server, as a browser sends it; the whole answer.</summary>
-    Public Function Web(ByVal port As Integer, ByVal command As String) As String
-        Using client As New TcpClient("127.0.0.1", port)
+    ''' <summary>One request to a program's web server, as a browser at the address sends it; the whole answer.</summary>
+    Public Function Web(ByVal port As Integer, ByVal command As String, Optional ByVal from As String = "127.0.0.1") As String
+        Using client As New TcpClient(New Net.IPEndPoint(Net.IPAddress.Parse(from), 0))
+            client.Connect("127.0.0.1", port)
             client.ReceiveTimeout = 15000
             Dim request() As Byte = Encoding.UTF8.GetBytes("GET /" & command & " HTTP/1.1" & vbCrLf & "Host: netduino" & vbCrLf & vbCrLf)
             client.GetStream().Write(request, 0, request.Length)
@@ -46,6 +47,17 @@ Public Module Harness
             End Using
         End Using
     End Function
+
+    ''' <summary>Runs the action while the host name points at 127.0.0.3, where nothing listens.</summary>
+    Public Sub WithRefusingHost(ByVal host As String, ByVal action As Action)
+        Dim hosts As String = File.ReadAllText("/etc/hosts")
+        File.WriteAllText("/etc/hosts", "127.0.0.3 " & host & vbLf & hosts.Replace(" " & host & " ", " "))
+        Try
+            action()
+        Finally
+            File.WriteAllText("/etc/hosts", hosts)
+        End Try
+    End Sub
 
     ''' <summary>What the action prints on standard output.</summary>
     Public Function Printed(ByVal action As Action) As String

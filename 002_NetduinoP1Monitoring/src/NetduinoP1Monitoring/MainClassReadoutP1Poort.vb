@@ -203,8 +203,13 @@ Public Module MainClassReadoutP1Poort
             ' A server that does not answer within 5 s throws here, and the caller moves on to the
             ' next server.
             s.ReceiveTimeout = 5000
-            s.SendTo(TimePacketData, ipep)
-            s.Receive(TimePacketData)
+            Try
+                s.SendTo(TimePacketData, ipep)
+                s.Receive(TimePacketData)
+            Catch ex As Exception
+                s.Close()
+                Throw
+            End Try
 
             ' Offset where the time is located
             Dim iOffset As Byte = 40
@@ -247,7 +252,7 @@ Public Module MainClassReadoutP1Poort
                 ' not come yet. Example: Wednesday 20 March gives 17, which is still winter time.
                 If (dtDateTime.Day - dtDateTime.DayOfWeek) < 25 Then
                     Return dtDateTime.AddHours(1)
-                ElseIf dtDateTime.DayOfWeek = DayOfWeek.Sunday AndAlso dtDateTime.Hour < 2 Then
+                ElseIf dtDateTime.DayOfWeek = DayOfWeek.Sunday AndAlso dtDateTime.Hour < 1 Then
                     Return dtDateTime.AddHours(1)
                 Else
                     Return dtDateTime.AddHours(2)
@@ -257,7 +262,7 @@ Public Module MainClassReadoutP1Poort
                 ' still applies.
                 If (dtDateTime.Day - dtDateTime.DayOfWeek) < 25 Then
                     Return dtDateTime.AddHours(2)
-                ElseIf dtDateTime.DayOfWeek = DayOfWeek.Sunday AndAlso dtDateTime.Hour < 2 Then
+                ElseIf dtDateTime.DayOfWeek = DayOfWeek.Sunday AndAlso dtDateTime.Hour < 1 Then
                     Return dtDateTime.AddHours(2)
                 Else
                     Return dtDateTime.AddHours(1)

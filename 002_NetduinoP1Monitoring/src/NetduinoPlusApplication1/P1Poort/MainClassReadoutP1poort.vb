@@ -14,6 +14,7 @@ Namespace NetduinoPlusApplication1.P1Poort
 
     Module MainClassReadoutP1Poort
         Private Const cnstServerPort As Integer = 8080
+        Private Const cnstPasswordForWebServer As String = "your_password_here"
         Private Const cnstDataServerPort As Integer = 80
         Private Const cnstWriteToSDcardIntervalInMinutes As Short = 30
 
@@ -91,7 +92,9 @@ Namespace NetduinoPlusApplication1.P1Poort
 
                 'Test To show that the loop is still runnung 
                 ledGreen.Write(True)
-                DecodeTelegram(sbTelegram.ToString())
+                SyncLock sbTelegram
+                    DecodeTelegram(sbTelegram.ToString())
+                End SyncLock
                 EnsembleDataAndSendToDataServers()
                 ledGreen.Write(False)
             End While
@@ -140,9 +143,10 @@ Namespace NetduinoPlusApplication1.P1Poort
                         strContent.Append(vbCrLf + cnstField11Cosm + soPulseMeter.intWattNow.ToString + vbCrLf)
                         strContent.Append(cnstField12Cosm + (soPulseMeter.intPulseCount * cnstPulsesToWatt).ToString(cnstDecimals))
 
-                        Dim sktClient As Socket = Connect(cnstHOSTCosm)
+                        Using sktClient As Socket = Connect(cnstHOSTCosm)
                         SendRequestToCosm(sktClient, cnstApiKeyCosm, cnstFeedIdCosm, strContent.ToString())
                         sktClient.Close()
+                        End Using
                         Exit Select
                     Case eDataServer.ThingSpeak
                         eNextServer = eDataServer.PVoutput
@@ -156,9 +160,10 @@ Namespace NetduinoPlusApplication1.P1Poort
 
 
                         Dim strRequest As String = "POST /update HTTP/1.1" + vbLf + "Host: api.thingspeak.com" + vbLf + "Connection: close" + vbLf + "X-THINGSPEAKAPIKEY: " + cnstApiKeyThingSpeak + vbLf + "Content-Type: application/x-www-form-urlencoded" + vbLf
-                        Dim sktClient As Socket = Connect(cnstHostThingSpeak)
+                        Using sktClient As Socket = Connect(cnstHostThingSpeak)
                         SendRequestToThingSpeak(sktClient, strRequest + "Content-Length: " + strContent.Length.ToString + vbLf + vbLf + strContent.ToString())
                         sktClient.Close()
+                        End Using
                         Exit Select
 
 
@@ -171,10 +176,11 @@ Namespace NetduinoPlusApplication1.P1Poort
                         strContent.Append("&v2=" + soPulseMeter.intWattNow.ToString())
                         Debug.Print("Write to PVoutput KHH: " + CInt(soPulseMeter.intPulseCount * 0.0005 * 1000).ToString)
                         'Wait for results
-                        Dim sktClient As Socket = Connect(cnstHostPVoutput)
+                        Using sktClient As Socket = Connect(cnstHostPVoutput)
 
                         SendRequestToPVoutput(sktClient, strContent.ToString(), cnstHostPVoutput)
                         sktClient.Close()
+                        End Using
                         Exit Select
                 End Select
 
@@ -194,7 +200,7 @@ Namespace NetduinoPlusApplication1.P1Poort
             s.Send(System.Text.Encoding.UTF8.GetBytes(request), request.Length, SocketFlags.None)
         End Sub
         Private Sub SendRequestToPVoutput(ByVal s As Socket, ByVal strContent As String, ByVal strHost As String)
-            Dim strRequest As String = strContent + vbCrLf + "Host: " + strHost + vbCrLf + vbCrLf
+            Dim strRequest As String = strContent + " HTTP/1.1" + vbCrLf + "Host: " + strHost + vbCrLf + vbCrLf
             s.Send(System.Text.Encoding.UTF8.GetBytes(strRequest), strRequest.Length, SocketFlags.None)
         End Sub
 
@@ -202,7 +208,12 @@ Namespace NetduinoPlusApplication1.P1Poort
             Dim client As Socket = Nothing
             Dim ep As IPEndPoint = New IPEndPoint(Dns.GetHostEntry(host).AddressList(0), cnstDataServerPort)
             client = New Socket(AddressFamily.InterNetwork, SocketType.Stream, ProtocolType.Tcp)
-            client.Connect(ep)
+            Try
+                client.Connect(ep)
+            Catch ex As Exception
+                client.Close()
+                Throw
+            End Try
             client.SetSocketOption(SocketOptionLevel.Tcp, SocketOptionName.NoDelay, True)
             Return client
         End Function
@@ -393,9 +404,18 @@ Namespace NetduinoPlusApplication1.P1Poort
 
                 Dim arrHandler() As String = Handler.Split(New [Char]() {":"c})
                 Debug.Print("Command received:" + arrHandler(0))
+                Static dtPassUntil As DateTime
+                Static strPassedAddress As String = ""
                 Select Case arrHandler(0)
+                    Case cnstPasswordForWebServer
+                        dtPassUntil = DateTime.Now.AddMinutes(5)
+                        strPassedAddress = CType(sktServer.RemoteEndPoint, IPEndPoint).Address.ToString()
+                        Return "<html><body> Pass correct, 5 minutes remaining </body></hmtl>"
                     Case "telegram"
-                        Dim arrTelgram As String() = sbTelegram.ToString().Split(New [Char]() {vbCrLf})
+                        Dim arrTelgram As String()
+                        SyncLock sbTelegram
+                            arrTelgram = sbTelegram.ToString().Split(New [Char]() {vbCrLf})
+                        End SyncLock
                         Dim strTLG As String = ""
                         For i = 0 To arrTelgram.Length - 1
                             strTLG = strTLG + "<br />" + arrTelgram(i)
@@ -419,6 +439,9 @@ Namespace NetduinoPlusApplication1.P1Poort
 
 
                     Case "delete"
+                        If DateTime.Now > dtPassUntil OrElse CType(sktServer.RemoteEndPoint, IPEndPoint).Address.ToString() <> strPassedAddress Then
+                            Return "<html><body> Pass Needed </body></hmtl>"
+                        End If
                         If (arrHandler.Length <> 2) Then
                             Return Nothing
                         End If
@@ -554,7 +577,8 @@ Namespace NetduinoPlusApplication1.P1Poort
                 Dim Secs As Long
                 Dim SubSecs As Long
                 'Create a new socket
-                With New Socket(AddressFamily.InterNetwork, SocketType.Dgram, ProtocolType.Udp)
+                Using sktTimeServer As New Socket(AddressFamily.InterNetwork, SocketType.Dgram, ProtocolType.Udp)
+                With sktTimeServer
                     'Create a data array to hold the data sent by the time server
                     Dim NTPData As Byte() = New Byte(47) {}
                     'Clear the array so that it contains only zeros
@@ -584,6 +608,7 @@ Namespace NetduinoPlusApplication1.P1Poort
                     'Close the socket connection
                     .Close()
                 End With
+                End Using
                 With New DateTime(1900, 1, 1) + TimeSpan.FromTicks(Secs * 10000)
                     If (.Month < 3) OrElse (.Month > 10) Then
                         Return .AddHours(1)
@@ -593,7 +618,7 @@ Namespace NetduinoPlusApplication1.P1Poort
                         If .Day - .DayOfWeek < 25 Then
                             Return .AddHours(1)
                         Else
-                            If (.DayOfWeek = 0) AndAlso (.Hour < 2) Then
+                            If (.DayOfWeek = 0) AndAlso (.Hour < 1) Then
                                 Return .AddHours(1)
                             Else
                                 Return .AddHours(2)
@@ -603,7 +628,7 @@ Namespace NetduinoPlusApplication1.P1Poort
                         If .Day - .DayOfWeek < 25 Then
                             Return .AddHours(2)
                         Else
-                            If (.DayOfWeek = 0) AndAlso (.Hour < 2) Then
+                            If (.DayOfWeek = 0) AndAlso (.Hour < 1) Then
                                 Return .AddHours(2)
                             Else
                                 Return .AddHours(1)
@@ -651,8 +676,10 @@ Namespace NetduinoPlusApplication1.P1Poort
                             sp.Flush()
 
                             If (bytRawData = Asc("!")) Then
-                                sbTelegram.Clear()
-                                sbTelegram.Append(sbRawData.ToString())
+                                SyncLock sbTelegram
+                                    sbTelegram.Clear()
+                                    sbTelegram.Append(sbRawData.ToString())
+                                End SyncLock
                                 bytRawData = 0
                                 Thread.Sleep(8000) 'Wait for rest of data
                                 Debug.Print("telegram Received: " + DateTime.Now.ToString())
