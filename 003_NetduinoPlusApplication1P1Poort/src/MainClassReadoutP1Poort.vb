@@ -17,6 +17,7 @@ Public Module MainClassReadoutP1Poort
 #Region "Properties"
     Private Const cnstServerPort As Integer = 61234
     Private Const cnstDataServerPort As Integer = 80
+    Private Const cnstPasswordForWebServer As String = "your_password_here"
 
     Private Const cnstWriteToSDcardIntervalInMinutes As Integer = 30
     Private Const cnstSendToLoggingServersIntervalInMilliSeconds As Integer = 30000
@@ -71,7 +72,9 @@ Public Module MainClassReadoutP1Poort
 
             'Update and send data to data servers
             opLedWriteToSerial.Write(True)
-            DecodeTelegram(sbTelegram.ToString())
+            SyncLock sbTelegram
+                DecodeTelegram(sbTelegram.ToString())
+            End SyncLock
             EnsembleDataAndSendToDataServers()
             opLedWriteToSerial.Write(False)
         Loop
@@ -80,7 +83,7 @@ Public Module MainClassReadoutP1Poort
 
 #Region "Send Data to Internet Data logging servers"
     Private Sub EnsembleDataAndSendToDataServers()
-        Dim skt As Socket
+        Dim skt As Socket = Nothing
         Dim strUpdateData As String
         Dim strHeader As String
 
@@ -140,6 +143,8 @@ Public Module MainClassReadoutP1Poort
                     eDestination = eDataServer.Cosm
             End Select
         Catch ex As Exception
+        Finally
+            If skt IsNot Nothing Then skt.Close()
         End Try
 
     End Sub
@@ -186,7 +191,12 @@ Public Module MainClassReadoutP1Poort
         Dim endpoint As New IPEndPoint(ipAddress, cnstDataServerPort)
         Dim sktServer As New Socket(AddressFamily.InterNetwork, SocketType.Stream, ProtocolType.Tcp)
 
-        sktServer.Connect(endpoint)
+        Try
+            sktServer.Connect(endpoint)
+        Catch ex As Exception
+            sktServer.Close()
+            Throw
+        End Try
         sktServer.SetSocketOption(SocketOptionLevel.Tcp, SocketOptionName.NoDelay, True)
         sktServer.SendTimeout = 5000
         Return sktServer
@@ -387,9 +397,17 @@ Public Module MainClassReadoutP1Poort
 
             strReading = strTarget.Split(":"c)
 
+            Static dtPassUntil As DateTime
+            Static strPassedAddress As String = ""
             Select Case strReading(0)
+                Case cnstPasswordForWebServer
+                    dtPassUntil = DateTime.Now.AddMinutes(5)
+                    strPassedAddress = CType(sktServer.RemoteEndPoint, IPEndPoint).Address.ToString()
+                    Return "<html><body> Pass correct, 5 minutes remaining </body></hmtl>"
                 Case "telegram"
-                    Return "<html><body> Command Telegram: " & " <br /> " & " <br /> " & sbTelegram.ToString & " </body></hmtl>"
+                    SyncLock sbTelegram
+                        Return "<html><body> Command Telegram: " & " <br /> " & " <br /> " & sbTelegram.ToString & " </body></hmtl>"
+                    End SyncLock
 
                 Case "email"
                     Return "<html><body> Email send </body></hmtl>"
@@ -409,6 +427,9 @@ Public Module MainClassReadoutP1Poort
                 Case "googlegauge_w_kw_temp"
                     'Not in use
                 Case "delete"
+                    If DateTime.Now > dtPassUntil OrElse CType(sktServer.RemoteEndPoint, IPEndPoint).Address.ToString() <> strPassedAddress Then
+                        Return "<html><body> Pass Needed </body></hmtl>"
+                    End If
                     If strReading.Length <> 2 Then Return Nothing
                     strFilename = (ReplaceS(strReading(1)))
                     If Not IsInsideSDFolder(strFilename) Then Return Nothing
@@ -547,8 +568,13 @@ Volgende:
             NTPData(0) = &H1B
             s.SendTimeout = 5000
             s.ReceiveTimeout = 5000
-            s.SendTo(NTPData, ipEndPoint)
-            s.Receive(NTPData)
+            Try
+                s.SendTo(NTPData, ipEndPoint)
+                s.Receive(NTPData)
+            Catch ex As Exception
+                s.Close()
+                Throw
+            End Try
 
             Const serverReplyTime As Byte = 40
 
@@ -579,7 +605,7 @@ Volgende:
                 If dateTime.Day - dateTime.DayOfWeek < 25 Then
                     Return dateTime.AddHours(1)
                 End If
-                If dateTime.DayOfWeek = DayOfWeek.Sunday AndAlso dateTime.Hour < 2 Then
+                If dateTime.DayOfWeek = DayOfWeek.Sunday AndAlso dateTime.Hour < 1 Then
                     Return dateTime.AddHours(1)
                 End If
                 Return dateTime.AddHours(2)
@@ -588,7 +614,7 @@ Volgende:
                 If dateTime.Day - dateTime.DayOfWeek < 25 Then
                     Return dateTime.AddHours(2)
                 End If
-                If dateTime.DayOfWeek = DayOfWeek.Sunday AndAlso dateTime.Hour < 2 Then
+                If dateTime.DayOfWeek = DayOfWeek.Sunday AndAlso dateTime.Hour < 1 Then
                     Return dateTime.AddHours(2)
                 End If
                 Return dateTime.AddHours(1)
@@ -632,8 +658,10 @@ Volgende:
 
                         'Telegram ends with ! (33)
                         If iCharRead = 33 Then
-                            sbTelegram.Clear()
-                            sbTelegram.Append(sbDataDump.ToString())
+                            SyncLock sbTelegram
+                                sbTelegram.Clear()
+                                sbTelegram.Append(sbDataDump.ToString())
+                            End SyncLock
                             iCharRead = 0
                             Thread.Sleep(8000)
                         End If

@@ -73,6 +73,9 @@ Public Class RunningProgram003Tests
         Dim download As String = Web(61234, "download:web003.txt")
         Assert.Contains("Content-Length: 5", download)
         Assert.EndsWith(vbCrLf & vbCrLf & "hello", download)
+        Assert.Contains("Pass correct, 5 minutes remaining", Web(61234, "your_password_here"))
+        Assert.Contains("Pass Needed", Web(61234, "delete:/sd/web003.txt", "127.0.0.2"))
+        Assert.True(File.Exists("/SD/web003.txt"))
         Assert.Contains("File Delete: \sd\web003.txt", Web(61234, "delete:/sd/web003.txt"))
         Assert.False(File.Exists("/SD/web003.txt"))
     End Sub
@@ -80,6 +83,7 @@ Public Class RunningProgram003Tests
     <Fact>
     Public Sub PathsOutsideTheCardAreRefused()
         File.WriteAllText("/tmp/outside003.txt", "keep")
+        Web(61234, "your_password_here")
         Assert.Equal("", Web(61234, "download:/sd/../tmp/outside003.txt"))
         Assert.Equal("", Web(61234, "delete:/tmp/outside003.txt"))
         Assert.Equal("", Web(61234, "delete:/sd/../tmp/outside003.txt"))
@@ -123,20 +127,31 @@ Public Class Rules003Tests
     End Sub
 
     <Fact>
+    Public Sub AnUploadThatIsRefusedLeavesNoSocketOpen()
+        Dim before As Integer = Directory.GetFileSystemEntries("/proc/self/fd").Length
+        WithRefusingHost("api.thingspeak.com", Sub()
+                                                   For i As Integer = 1 To 40
+                                                       Invoke(Program, Nothing, "EnsembleDataAndSendToDataServers")
+                                                   Next
+                                               End Sub)
+        Assert.InRange(Directory.GetFileSystemEntries("/proc/self/fd").Length - before, -10, 4)
+    End Sub
+
+    <Fact>
     Public Sub To2DecsCutsToTwoDecimals()
         Assert.Equal({"1.23", "1.23", "1.2", "12", "-0.05"},
                      {"1.23456", "1.23", "1.2", "12", "-0.0512"}.Select(Function(v) CStr(Invoke(Program, Nothing, "To2Decs", v))).ToArray())
     End Sub
 
     <Fact>
-    Public Sub SummerTimeStartsAndEndsOnTheLastSundaysAt2Utc()
+    Public Sub SummerTimeStartsAndEndsOnTheLastSundaysAt1Utc()
         Assert.Equal(New DateTime(2026, 1, 15, 13, 0, 0), LocalTimeFor(Program, New DateTime(2026, 1, 15, 12, 0, 0)))
         Assert.Equal(New DateTime(2026, 7, 15, 14, 0, 0), LocalTimeFor(Program, New DateTime(2026, 7, 15, 12, 0, 0)))
-        Assert.Equal(New DateTime(2026, 3, 29, 2, 59, 0), LocalTimeFor(Program, New DateTime(2026, 3, 29, 1, 59, 0)))
-        Assert.Equal(New DateTime(2026, 3, 29, 4, 0, 0), LocalTimeFor(Program, New DateTime(2026, 3, 29, 2, 0, 0)))
+        Assert.Equal(New DateTime(2026, 3, 29, 1, 59, 0), LocalTimeFor(Program, New DateTime(2026, 3, 29, 0, 59, 0)))
+        Assert.Equal(New DateTime(2026, 3, 29, 3, 0, 0), LocalTimeFor(Program, New DateTime(2026, 3, 29, 1, 0, 0)))
         Assert.Equal(New DateTime(2026, 3, 23, 12, 0, 0), LocalTimeFor(Program, New DateTime(2026, 3, 23, 11, 0, 0)))
-        Assert.Equal(New DateTime(2026, 10, 25, 3, 59, 0), LocalTimeFor(Program, New DateTime(2026, 10, 25, 1, 59, 0)))
-        Assert.Equal(New DateTime(2026, 10, 25, 3, 0, 0), LocalTimeFor(Program, New DateTime(2026, 10, 25, 2, 0, 0)))
+        Assert.Equal(New DateTime(2026, 10, 25, 2, 59, 0), LocalTimeFor(Program, New DateTime(2026, 10, 25, 0, 59, 0)))
+        Assert.Equal(New DateTime(2026, 10, 25, 2, 0, 0), LocalTimeFor(Program, New DateTime(2026, 10, 25, 1, 0, 0)))
         Assert.Equal(New DateTime(2026, 10, 31, 13, 0, 0), LocalTimeFor(Program, New DateTime(2026, 10, 31, 12, 0, 0)))
     End Sub
 
