@@ -159,7 +159,7 @@ Public Module MainClassReadoutP1Poort
                 NextTimeToWriteToSDcard = DateTime.Now.AddSeconds(mWriteToSDcardIntervalInSeconds)
             End If
 
-            Thread.Sleep(CalcSleepTime() * 0.0001)
+            Thread.Sleep(Math.Max(0, Math.Min(CalcSleepTime(), NextTimeToWriteToSDcard.Ticks - DateTime.Now.Ticks)) * 0.0001)
 
             Static Day As Integer = DateTime.Now.Day
 
@@ -353,6 +353,7 @@ Public Module MainClassReadoutP1Poort
         ICurrentDataServerToSend = NextDataServer
 
         Dim arHosts() As String = New String() {cnstHOSTCosm, cnstHostPVoutput, cnstHostThingSpeak, cnstHostOpenEnergyMonitor}
+        Try
         Dim remoteEP As New IPEndPoint(Dns.GetHostEntry(arHosts(ICurrentDataServerToSend)).AddressList(0), cnstDataServerPort)
 
 
@@ -381,7 +382,7 @@ Public Module MainClassReadoutP1Poort
                             Debug.Print("Write to PVoutput Watt   : " & (soPulseMeter.intPulseCount * cnstPulsesToWatt).ToString("F0"))
                             Debug.Print("Write to PVoutput WattNow: " & soPulseMeter.intWattNow.ToString)
 
-                            sSocket.SendTo(Encoding.UTF8.GetBytes(sCommand.ToString & vbCrLf & "Host: pvoutput.org" & vbCrLf + vbCrLf), remoteEP)
+                            sSocket.SendTo(Encoding.UTF8.GetBytes(sCommand.ToString & " HTTP/1.1" & vbCrLf & "Host: pvoutput.org" & vbCrLf + vbCrLf), remoteEP)
                         End If
 
                     Case eDataServer.ThingSpeak
@@ -397,6 +398,9 @@ Public Module MainClassReadoutP1Poort
                 Debug.Print("Error Writing To DataServer : " & ex.Message.ToString)
             End Try
         End Using
+        Catch ex As Exception
+            Debug.Print("Error Connecting To DataServer : " & ex.Message.ToString)
+        End Try
     End Sub
 
 
@@ -540,6 +544,7 @@ Public Module MainClassReadoutP1Poort
 
         Private Function ServerRequest(ByVal strRequest As String, ByVal sktServer As Socket) As String
             Static NextTimeRunRak As DateTime = DateTime.Now
+            Static strPassedAddress As String = ""
             Dim strRequestCleaned As String = ""
             Dim strLog As String = ""
             Dim strQuestion As String
@@ -564,9 +569,11 @@ Public Module MainClassReadoutP1Poort
             Debug.Print("Command received:" & strWords(0))
 
 
-            If DateTime.Now > NextTimeRunRak Then
+            Dim strClientAddress As String = CType(sktServer.RemoteEndPoint, IPEndPoint).Address.ToString
+            If DateTime.Now > NextTimeRunRak OrElse strClientAddress <> strPassedAddress Then
                 If strWords(0) = cnstPasswordForWebServer Then
                     NextTimeRunRak = DateTime.Now.AddMinutes(5)
+                    strPassedAddress = strClientAddress
                     Return Message("Pass correct, 5 minutes remaining")
                 Else
                     Return Message("Pass Needed")
@@ -623,7 +630,10 @@ Public Module MainClassReadoutP1Poort
                     End If
 
                 Case "telegram"
-                    Dim arstrLines() As String = sbTelegram.ToString.Split(CType(vbCrLf, Char))
+                    Dim arstrLines() As String
+                    SyncLock sbTelegram
+                        arstrLines = sbTelegram.ToString.Split(CType(vbCrLf, Char))
+                    End SyncLock
                     Dim tmp As String = ""
                     For i As Int32 = 0 To arstrLines.Length - 1
                         tmp &= "<br />" & arstrLines(i)
@@ -856,8 +866,13 @@ Public Module MainClassReadoutP1Poort
 
             sSocket.SendTimeout = 5000
             sSocket.ReceiveTimeout = 5000
-            sSocket.SendTo(arData, remoteEP)
-            sSocket.Receive(arData)
+            Try
+                sSocket.SendTo(arData, remoteEP)
+                sSocket.Receive(arData)
+            Catch ex As Exception
+                sSocket.Close()
+                Throw
+            End Try
 
             ' The NTP Timestamp reside in bytes 40-47
             ' if you split this 8 bytes into two Uint32. The first 32 is the seconds part while the second Uint32

@@ -59,8 +59,10 @@ Public Class ReadSerialP1poort
                     ' If the 600-character cap is hit before '!', the text is discarded. The next
                     ' read then continues mid-telegram.
                     If intByte = Asc("!") Then
-                        MainClassReadoutP1Poort.sbTelegram.Clear()
-                        MainClassReadoutP1Poort.sbTelegram.Append(sbTemp.ToString)
+                        SyncLock MainClassReadoutP1Poort.sbTelegram
+                            MainClassReadoutP1Poort.sbTelegram.Clear()
+                            MainClassReadoutP1Poort.sbTelegram.Append(sbTemp.ToString)
+                        End SyncLock
                         ' This reset is required. Otherwise the next read loop would exit at once
                         ' and an empty telegram would be decoded.
                         intByte = 0

@@ -49,6 +49,7 @@ Public Class RunningProgram004Tests
     Public Sub WebServerWantsItsPasswordFirst()
         Assert.Contains("Pass Needed", P.WithoutPassword)
         Assert.Contains("Pass correct, 5 minutes remaining", P.WithPassword)
+        Assert.Contains("Pass Needed", Web(61234, "now", "127.0.0.2"))
         Assert.Contains("Unknown Command: status<br /><br /><br /><br />Valid Commands are :", Web(61234, "status"))
         Assert.Contains("Email send", Web(61234, "email"))
     End Sub
@@ -77,7 +78,7 @@ Public Class RunningProgram004Tests
     Public Sub PvOutputGetsThePulsesWhenTheyChanged()
         Dim request As String = NextRequest(P.LogStart, "GET /service/r2/addstatus.jsp", 40)
         Assert.Contains("?key=YOUR_PVOUTPUT_API_KEY&sid=YOUR_PVOUTPUT_SID&d=" & DateTime.Now.ToString("yyyyMMdd") & "&t=", request)
-        Assert.Contains("&v1=1&v2=" & Watts() & vbCrLf & "Host: pvoutput.org" & vbCrLf & vbCrLf, request)
+        Assert.Contains("&v1=1&v2=" & Watts() & " HTTP/1.1" & vbCrLf & "Host: pvoutput.org" & vbCrLf & vbCrLf, request)
     End Sub
 
     <Fact>
@@ -161,6 +162,16 @@ Public Class Rules004Tests
         Next
         Invoke(Program, Nothing, "EnsembleDataAndSendToDataServers")
         Assert.False(MainClassReadoutP1Poort.arDataServers(eDataServer.ThingSpeak).SendToServer)
+    End Sub
+
+    <Fact>
+    Public Sub AServerThatRefusesIsTriedAgainOnItsNextTurn()
+        For i As Integer = 0 To 3
+            MainClassReadoutP1Poort.arDataServers(i) = New MainClassReadoutP1Poort.Options With {.SendToServer = i = eDataServer.ThingSpeak, .TimeInterval = 60}
+        Next
+        WithRefusingHost("thingspeak.com", Sub() Invoke(Program, Nothing, "EnsembleDataAndSendToDataServers"))
+        Assert.True(MainClassReadoutP1Poort.arDataServers(eDataServer.ThingSpeak).SendToServer)
+        Assert.True(MainClassReadoutP1Poort.arDataServers(eDataServer.ThingSpeak).NextTimeToSend > DateTime.Now.AddSeconds(50).Ticks)
     End Sub
 
     <Fact>
