@@ -399,10 +399,11 @@ Public Module MainClassReadoutP1Poort
 
             Static dtPassUntil As DateTime
             Static strPassedAddress As String = ""
+            Dim strClientAddress As String = CType(sktServer.RemoteEndPoint, IPEndPoint).Address.ToString()
             Select Case strReading(0)
                 Case cnstPasswordForWebServer
                     dtPassUntil = DateTime.Now.AddMinutes(5)
-                    strPassedAddress = CType(sktServer.RemoteEndPoint, IPEndPoint).Address.ToString()
+                    strPassedAddress = strClientAddress
                     Return "<html><body> Pass correct, 5 minutes remaining </body></hmtl>"
                 Case "telegram"
                     SyncLock sbTelegram
@@ -427,7 +428,7 @@ Public Module MainClassReadoutP1Poort
                 Case "googlegauge_w_kw_temp"
                     'Not in use
                 Case "delete"
-                    If DateTime.Now > dtPassUntil OrElse CType(sktServer.RemoteEndPoint, IPEndPoint).Address.ToString() <> strPassedAddress Then
+                    If DateTime.Now > dtPassUntil OrElse strClientAddress <> strPassedAddress Then
                         Return "<html><body> Pass Needed </body></hmtl>"
                     End If
                     If strReading.Length <> 2 Then Return Nothing

@@ -406,10 +406,11 @@ Namespace NetduinoPlusApplication1.P1Poort
                 Debug.Print("Command received:" + arrHandler(0))
                 Static dtPassUntil As DateTime
                 Static strPassedAddress As String = ""
+                Dim strClientAddress As String = CType(sktServer.RemoteEndPoint, IPEndPoint).Address.ToString()
                 Select Case arrHandler(0)
                     Case cnstPasswordForWebServer
                         dtPassUntil = DateTime.Now.AddMinutes(5)
-                        strPassedAddress = CType(sktServer.RemoteEndPoint, IPEndPoint).Address.ToString()
+                        strPassedAddress = strClientAddress
                         Return "<html><body> Pass correct, 5 minutes remaining </body></hmtl>"
                     Case "telegram"
                         Dim arrTelgram As String()
@@ -439,7 +440,7 @@ Namespace NetduinoPlusApplication1.P1Poort
 
 
                     Case "delete"
-                        If DateTime.Now > dtPassUntil OrElse CType(sktServer.RemoteEndPoint, IPEndPoint).Address.ToString() <> strPassedAddress Then
+                        If DateTime.Now > dtPassUntil OrElse strClientAddress <> strPassedAddress Then
                             Return "<html><body> Pass Needed </body></hmtl>"
                         End If
                         If (arrHandler.Length <> 2) Then
