@@ -129,11 +129,14 @@ Public Class Rules003Tests
     <Fact>
     Public Sub AnUploadThatIsRefusedLeavesNoSocketOpen()
         Dim before As Integer = Directory.GetFileSystemEntries("/proc/self/fd").Length
-        WithRefusingHost("api.thingspeak.com", Sub()
-                                                   For i As Integer = 1 To 40
-                                                       Invoke(Program, Nothing, "EnsembleDataAndSendToDataServers")
-                                                   Next
-                                               End Sub)
+        ' Both hosts refuse, so that no upload of this process reaches the log that the running program's tests read.
+        WithRefusingHost("api.thingspeak.com",
+                         Sub() WithRefusingHost("api.pachube.com",
+                                                Sub()
+                                                    For i As Integer = 1 To 40
+                                                        Invoke(Program, Nothing, "EnsembleDataAndSendToDataServers")
+                                                    Next
+                                                End Sub))
         Assert.InRange(Directory.GetFileSystemEntries("/proc/self/fd").Length - before, -10, 4)
     End Sub
 
