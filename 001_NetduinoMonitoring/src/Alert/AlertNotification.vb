@@ -25,7 +25,7 @@ Public Class AlertNotification
     ''' <summary>
     ''' In ticks. 0 keeps the storage watchdog off until a caller sets it.
     ''' </summary>
-    Dim m_LastTimeSendToStorage As Long = 0 ' keep
+    Dim m_LastTimeSendToStorage As Long = 0
     Dim m_TriggerAlertAfterSendToStorageInSecs As Integer = 0
     Dim m_WakeUpIntervalSecs As Integer = 300
 

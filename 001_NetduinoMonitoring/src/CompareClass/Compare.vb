@@ -51,15 +51,15 @@ Namespace CompareClass
 
 						Debug.Print(FieldContentIF.ToString)
 
-						Dim fCoamparevalue As Single
+						Dim fCompareValue As Single
 						' A compare value of exactly zero means the threshold is read from
 						' CompareField instead, so zero itself can never be a fixed threshold.
-						If CType(MainClassReadoutP1Poort.CompareValues(i).Comparevalue, Single) <> 0.0F Then
+						If MainClassReadoutP1Poort.CompareValues(i).Comparevalue <> 0.0F Then
 							'compare value filled
-							fCoamparevalue = CType(MainClassReadoutP1Poort.CompareValues(i).Comparevalue, Single)
+							fCompareValue = MainClassReadoutP1Poort.CompareValues(i).Comparevalue
 						Else
 							'get compare value from field
-							fCoamparevalue = MainClassReadoutP1Poort.GetContent(MainClassReadoutP1Poort.CompareValues(i).CompareField, "", Providers.Cosm)
+							fCompareValue = MainClassReadoutP1Poort.GetContent(MainClassReadoutP1Poort.CompareValues(i).CompareField, "", Providers.Cosm)
 						End If
 
 						'compare 
@@ -69,10 +69,10 @@ Namespace CompareClass
 							' Any operator other than ">" is treated as "<". PinON picks the level
 							' written when the test holds: with PinON False and 12 > 10, False is
 							' written.
-							SendToPin(MainClassReadoutP1Poort.CompareValues(i).PIN, MainClassReadoutP1Poort.CompareValues(i).PinON = (FieldContentIF > fCoamparevalue))
+							SendToPin(MainClassReadoutP1Poort.CompareValues(i).PIN, MainClassReadoutP1Poort.CompareValues(i).PinON = (FieldContentIF > fCompareValue))
 						Else
 							'smaler
-							SendToPin(MainClassReadoutP1Poort.CompareValues(i).PIN, MainClassReadoutP1Poort.CompareValues(i).PinON = (FieldContentIF < fCoamparevalue))
+							SendToPin(MainClassReadoutP1Poort.CompareValues(i).PIN, MainClassReadoutP1Poort.CompareValues(i).PinON = (FieldContentIF < fCompareValue))
 						End If
 					End If
 				Next

@@ -33,7 +33,7 @@ Namespace MultiOutputPorts
             m_latch = New OutputPort(latchPin, False)
         End Sub
 
-        Private Sub updateOutputD(value1 As Integer)
+        Private Sub updateOutputD(value As Integer)
             Dim b As Integer
             ' Latch low while shifting keeps the outputs steady. The rising latch copies all eight
             ' bits at once.
@@ -41,8 +41,8 @@ Namespace MultiOutputPorts
             For i = 0 To 7
                 ' The most significant bit goes out first, so after eight clocks bit 7 sits on Q7.
                 ' Value 5 drives Q0 and Q2 high.
-                b = value1 And 128
-                value1 *= 2
+                b = value And 128
+                value *= 2
                 m_data.Write(b = 128)
                 m_clock.Write(True)
                 Threading.Thread.Sleep(1)

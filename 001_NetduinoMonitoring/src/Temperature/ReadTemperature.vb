@@ -25,7 +25,7 @@ Namespace Temperature
         '</summary>        
         Private Sub ReadTemperatureSensor()
             Dim iSampleCounterTemperature As Integer = 0
-            Dim iSampleAccumulatorTemperature As Single = 0.0
+            Dim fSampleAccumulatorTemperature As Single = 0.0
 
             Dim anaTemperature As SecretLabs.NETMF.Hardware.AnalogInput = New SecretLabs.NETMF.Hardware.AnalogInput(m_Pin)
             ' Any exception ends this thread silently, and Temperature then keeps its last value.
@@ -34,13 +34,13 @@ Namespace Temperature
 
                     ' Divide by 1024 treats the reading as a 10-bit count on a 3.3 V reference.
                     ' Raw 233 gives 0.751 V, and (0.751 - 0.5) * 100 is about 25.1 °C.
-                    iSampleAccumulatorTemperature = iSampleAccumulatorTemperature + ((anaTemperature.Read() / 1024.0F * 3.3F - 0.5F) * 100.0F)
+                    fSampleAccumulatorTemperature = fSampleAccumulatorTemperature + ((anaTemperature.Read() / 1024.0F * 3.3F - 0.5F) * 100.0F)
                     iSampleCounterTemperature = iSampleCounterTemperature + 1
                     ' Nine samples 10 s apart means the text updates about every 90 s. Until the
                     ' first batch completes, it reads "0.0".
                     If (iSampleCounterTemperature = 9) Then
-                        m_strTemperature = (iSampleAccumulatorTemperature / iSampleCounterTemperature).ToString("F1")
-                        iSampleAccumulatorTemperature = 0.0
+                        m_strTemperature = (fSampleAccumulatorTemperature / iSampleCounterTemperature).ToString("F1")
+                        fSampleAccumulatorTemperature = 0.0
                         iSampleCounterTemperature = 0
                     End If
                     Threading.Thread.Sleep(10000)

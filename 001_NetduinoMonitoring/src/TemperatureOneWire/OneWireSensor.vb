@@ -107,7 +107,7 @@ Namespace TemperatureOneWire
                     End Try
 
                     ' With the 750 ms conversion wait, one loop takes 10 s.
-                    Threading.Thread.Sleep(9250)
+                    Threading.Thread.Sleep(cnstSleeptime - cnstConversionTime)
 
                 End While
             Catch ex As Exception

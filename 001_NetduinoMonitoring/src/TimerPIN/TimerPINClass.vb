@@ -4,7 +4,7 @@ Imports Microsoft.SPOT.Hardware
 
 Namespace TimerPIN
     Public Class TimerPINClass
-        Dim TimerPinsCl As Threading.Thread = Nothing
+        Dim TimerPinsThread As Threading.Thread = Nothing
         ''' <summary>
         ''' Indexed by DayOfWeek, with Sunday as 0. SelectedDays matches by substring, so "mo,we"
         ''' selects Monday and Wednesday.
@@ -12,20 +12,20 @@ Namespace TimerPIN
         Dim _days() As String = {"su", "mo", "tu", "we", "th", "fr", "sa"}
 
         Public Sub New()
-            TimerPinsCl = New Threading.Thread(AddressOf PINPIN)
-            TimerPinsCl.Priority = ThreadPriority.Lowest
+            TimerPinsThread = New Threading.Thread(AddressOf SwitchTimerPins)
+            TimerPinsThread.Priority = ThreadPriority.Lowest
         End Sub
 
         ' Start te klasse instantie
         Sub Start()
-            TimerPinsCl.Start()
+            TimerPinsThread.Start()
         End Sub
 
         Function IsAlive() As Boolean
-            Return TimerPinsCl.IsAlive
+            Return TimerPinsThread.IsAlive
         End Function
 
-        Private Sub PINPIN()
+        Private Sub SwitchTimerPins()
             Dim comparisonStartDateTicts, comparisonStartTime As Long
             Dim datecurrenttime As Date
             comparisonStartDateTicts = (New Date(Date.Now.AddDays(1).Year, Date.Now.AddDays(1).Month, Date.Now.AddDays(1).Day)).Ticks

@@ -48,8 +48,7 @@ Public Class SendToProviders
             Dim hostEntry As IPHostEntry = Dns.GetHostEntry(remoteHosts)
 
             ' Only the first address returned by DNS is tried.
-            Dim ipEndPoint As IPEndPoint = New IPEndPoint(hostEntry.AddressList(0), 80)
-            endPoint = ipEndPoint
+            endPoint = New IPEndPoint(hostEntry.AddressList(0), 80)
             ' StillSending stays True from here until the end of the method.
             m_SendingData = True
             m_Host = New Socket(AddressFamily.InterNetwork, SocketType.Stream, ProtocolType.Tcp)
