@@ -81,7 +81,7 @@ Public Module MainClassReadoutP1Poort
     Public mOpenEnergyMonitor As Boolean = True
     Public mWriteToSDcard As Boolean = True
     Public mWriteToSDcardIntervalInSeconds As Integer = cnstWriteToSDcardIntervalInSeconds
-    Public mSendToDataServersIntervalInSeconds As Integer = CnstSendToDataServersIntervalInSeconds
+    Public mSendToDataServersIntervalInSeconds As Integer = cnstSendToDataServersIntervalInSeconds
 
     Public P1Historic As P1Historic
     Public p1Now As P1DecodedTelegramFields
@@ -147,7 +147,7 @@ Public Module MainClassReadoutP1Poort
                                         ' A non-numeric value makes CInt throw, which ends reading
                                         ' and returns False. Values below the send interval
                                         ' constant are raised to it, e.g. 10 becomes 30.
-                                        mWriteToSDcardIntervalInSeconds = Math.Max(CInt(strTemp), CnstSendToDataServersIntervalInSeconds)
+                                        mWriteToSDcardIntervalInSeconds = Math.Max(CInt(strTemp), cnstSendToDataServersIntervalInSeconds)
                                     Case mv(eMV.SendToDataServersIntervalInSeconds).ToLower
                                         ' Values below 15 are raised to 15.
                                         mSendToDataServersIntervalInSeconds = Math.Max(CInt(strTemp), 15)

@@ -105,7 +105,7 @@ Namespace NetduinoPlusApplication1.P1Poort
             Try
                 soPulseMeter.intPulseCount += 1
 
-                soPulseMeter.intWattNow = cnstWattageTicks / ((DateTime.Now.Ticks - dtimePreviousPulse.Ticks) / 10000000)
+                soPulseMeter.intWattNow = cnstWattageTicks / ((DateTime.Now.Ticks - dtimePreviousPulse.Ticks) / TimeSpan.TicksPerSecond)
                 dtimePreviousPulse = DateTime.Now()
                 Debug.Print("PulseCount" + soPulseMeter.intPulseCount.ToString())
                 Debug.Print("Wattage" + soPulseMeter.intWattNow.ToString())
@@ -237,14 +237,14 @@ Namespace NetduinoPlusApplication1.P1Poort
             strLookingFor = New String() {":1.8.1(", ":1.8.2(", ":2.8.1(", ":2.8.2(", ":2.7.0(", ":1.7.0(", "6.14.0(", ")(m3)"}
             Static intPreviousTelegramDay As Integer = DateTime.Now.Day - 1
             Try
-                For strLookFor As eP1 = eP1.ConsumedElectraNight To eP1.ConsumedGas  'Loop voor ieder enum element
+                For eLookFor As eP1 = eP1.ConsumedElectraNight To eP1.ConsumedGas  'Loop voor ieder enum element
 
-                    i = strTelegram.IndexOf(strLookingFor(strLookFor))
+                    i = strTelegram.IndexOf(strLookingFor(eLookFor))
                     If i <> -1 Then
-                        strValue = strTelegram.Substring(i + strLookingFor(strLookFor).Length)
+                        strValue = strTelegram.Substring(i + strLookingFor(eLookFor).Length)
 
 
-                        Select Case strLookFor
+                        Select Case eLookFor
                             Case eP1.ConsumedGas
                                 i = strValue.IndexOf("(") 'find start of Value
                                 If i <> -1 Then
@@ -272,7 +272,7 @@ Namespace NetduinoPlusApplication1.P1Poort
                                 i = strValue.ToLower().IndexOf("*kw)") 'Find value in [kW]'
                                 If i <> -1 Then
                                     strValue = strValue.Substring(0, i)
-                                    Select Case strLookFor
+                                    Select Case eLookFor
                                         Case eP1.CurrentSolarDeliver
                                             p1Now.CurrentSolarDeliver = strValue
                                         Case eP1.CurrentConsumingElectra
@@ -285,7 +285,7 @@ Namespace NetduinoPlusApplication1.P1Poort
                                 If i <> -1 Then
                                     strValue = strValue.Substring(0, i)
 
-                                    Select Case strLookFor
+                                    Select Case eLookFor
                                         Case eP1.ConsumedElectraNight
                                             p1Now.ConsumedElectraNight = strValue
 
@@ -386,7 +386,6 @@ Namespace NetduinoPlusApplication1.P1Poort
             End Sub
             Private Function ServerRequest(ByVal strRequest As String, ByVal sktServer As Socket) As String
                 Dim Handler As [String] = ""
-                Dim strValue As String = ""
                 Dim i As Integer
 
                 If (strRequest.Length > 5) Then
@@ -436,7 +435,7 @@ Namespace NetduinoPlusApplication1.P1Poort
                         Dim strSolarDelivereToday As String = (p1Now.SolarDeliveryDay + p1Now.SolarDeliveryNight).ToString(cnstDecimals)
                         Dim strConsumedGas As String = (p1Now.ConsumedGas).ToString(cnstDecimals)
 
-                        Return "HTTP/1.0 200 OK" + Chr(13) + Chr(10) + ("Content-Type: application/json") + Chr(13) + Chr(10) + Chr(13) + Chr(10) + "{""field1"":""" + strConsumedElectraToday + """,""field2"":""" + strSolarDelivereToday + """,""field4"":""" + strConsumedGas + """}" + Chr(13) + Chr(10)
+                        Return "HTTP/1.0 200 OK" + vbCrLf + ("Content-Type: application/json") + vbCrLf + vbCrLf + "{""field1"":""" + strConsumedElectraToday + """,""field2"":""" + strSolarDelivereToday + """,""field4"":""" + strConsumedGas + """}" + vbCrLf
 
 
                     Case "delete"
@@ -474,7 +473,7 @@ Namespace NetduinoPlusApplication1.P1Poort
 
                             If (strFN IsNot Nothing) AndAlso (File.Exists(strFN)) Then
                                 Using _File As New FileStream(strFN, FileMode.Open, FileAccess.Read)
-                                    Dim strResponseHeader As String = "HTTP/1.0 200 OK" + Chr(13) + Chr(10) + ("Content-Type: text/plain") + Chr(13) + Chr(10) + "Content-Disposition: attachment; filename=" + strFN + Chr(13) + Chr(10) + ("Content-Length: " + _File.Length.ToString()) + Chr(13) + Chr(10) + "Connection: close" + Chr(13) + Chr(10) + Chr(13) + Chr(10)
+                                    Dim strResponseHeader As String = "HTTP/1.0 200 OK" + vbCrLf + ("Content-Type: text/plain") + vbCrLf + "Content-Disposition: attachment; filename=" + strFN + vbCrLf + ("Content-Length: " + _File.Length.ToString()) + vbCrLf + "Connection: close" + vbCrLf + vbCrLf
                                     sktServer.Send(System.Text.Encoding.UTF8.GetBytes(strResponseHeader), strResponseHeader.Length, SocketFlags.None)
                                     Dim [buffer]() As Byte = New Byte(1023) {}
                                     Dim count As Integer = 0
@@ -521,7 +520,7 @@ Namespace NetduinoPlusApplication1.P1Poort
 
             Private Function ReplaceS(ByVal strFilename As String) As String
                 Dim strResult As String = ""
-                For iChar As Integer = 0 To 0 + strFilename.Length - 1
+                For iChar As Integer = 0 To strFilename.Length - 1
 
                     If (strFilename.Substring(iChar, 1) = "/") Then
                         strResult = strResult + "\"
@@ -610,7 +609,7 @@ Namespace NetduinoPlusApplication1.P1Poort
                     .Close()
                 End With
                 End Using
-                With New DateTime(1900, 1, 1) + TimeSpan.FromTicks(Secs * 10000)
+                With New DateTime(1900, 1, 1) + TimeSpan.FromTicks(Secs * TimeSpan.TicksPerMillisecond)
                     If (.Month < 3) OrElse (.Month > 10) Then
                         Return .AddHours(1)
                     ElseIf (.Month > 3) AndAlso (.Month < 10) Then
@@ -641,15 +640,15 @@ Namespace NetduinoPlusApplication1.P1Poort
         End Class
 
         Public Class ReadSerialP1poort
-            Private serverThread As Thread = Nothing
+            Private readerThread As Thread = Nothing
 
             Public Sub New()
-                serverThread = New Thread(New ThreadStart(AddressOf StartReadP1poort))
-                serverThread.Priority = ThreadPriority.Lowest
+                readerThread = New Thread(New ThreadStart(AddressOf StartReadP1poort))
+                readerThread.Priority = ThreadPriority.Lowest
             End Sub
 
             Public Sub Start()
-                serverThread.Start()
+                readerThread.Start()
             End Sub
 
             Private Sub StartReadP1poort()
