@@ -51,12 +51,12 @@ Public Module MainClassReadoutP1Poort
 
 #Region "Main() "
     Sub Main()
-        Dim dtTodayOfTheLog As DateTime
+        Dim dtNextWriteToSDcard As DateTime
         Dim opLedWriteToSerial As New OutputPort(Pins.ONBOARD_LED, False)
         Thread.Sleep(5000)
         Utility.SetLocalTime(SetNetduinoTime.NTPTimeInArray) 'Set the System time
         Debug.Print("Current Date, Time from time server: " + System.DateTime.Now.ToString)
-        dtTodayOfTheLog = Date.Now.AddMinutes(cnstWriteToSDcardIntervalInMinutes)
+        dtNextWriteToSDcard = Date.Now.AddMinutes(cnstWriteToSDcardIntervalInMinutes)
         Try
             ReadSerialPoortP1.Start()
             Server.Start()
@@ -64,9 +64,9 @@ Public Module MainClassReadoutP1Poort
         End Try
 
         Do
-            If System.DateTime.Now > dtTodayOfTheLog Then
+            If System.DateTime.Now > dtNextWriteToSDcard Then
                 WriteToSDcard()
-                dtTodayOfTheLog = Date.Now.AddMinutes(cnstWriteToSDcardIntervalInMinutes)
+                dtNextWriteToSDcard = Date.Now.AddMinutes(cnstWriteToSDcardIntervalInMinutes)
             End If
             System.Threading.Thread.Sleep(cnstSendToLoggingServersIntervalInMilliSeconds)
 
@@ -84,11 +84,9 @@ Public Module MainClassReadoutP1Poort
 #Region "Send Data to Internet Data logging servers"
     Private Sub EnsembleDataAndSendToDataServers()
         Dim skt As Socket = Nothing
-        Dim strUpdateData As String
         Dim strHeader As String
 
         Dim SBPostData As New StringBuilder
-        Dim FloatTemp As Single
         Dim fltSolarToday As Single = (p1Now.SolarDeliveryDay + p1Now.SolarDeliveryNight)
         Dim fltElectraToday As Single = (p1Now.ConsumedElectraDay + p1Now.ConsumedElectraNight)
 
@@ -110,7 +108,7 @@ Public Module MainClassReadoutP1Poort
                     eDestination = eDataServer.ThingSpeak
                     Debug.Print(" Write to Cosm ")
                     SBPostData.Clear()
-                    SBPostData.Append(cnstField1Cosm & (CSng(p1Now.CurrentConsumingElectra * 1000)).ToString() & vbCrLf & (cnstField2Cosm & (p1Now.CurrentSolarDeliver * 1000)).ToString() & vbCrLf)
+                    SBPostData.Append(cnstField1Cosm & (p1Now.CurrentConsumingElectra * 1000).ToString() & vbCrLf & (cnstField2Cosm & (p1Now.CurrentSolarDeliver * 1000)).ToString() & vbCrLf)
                     SBPostData.Append(cnstField3Cosm & To2Decs((p1Now.ConsumedGas - P1Historic.GasToday).ToString()) & vbCrLf & cnstField4Cosm & To2Decs((fltElectraToday - P1Historic.ElectraToday).ToString()) & vbCrLf)
                     SBPostData.Append(cnstField5Cosm & To2Decs(p1Now.ConsumedElectraDay.ToString()) & vbCrLf & cnstField6Cosm & To2Decs(p1Now.ConsumedElectraNight.ToString()) & vbCrLf)
                     SBPostData.Append(cnstField7Cosm & To2Decs(p1Now.SolarDeliveryDay.ToString()) & vbCrLf & cnstField8Cosm & To2Decs(p1Now.SolarDeliveryNight.ToString()) & vbCrLf & cnstField9Cosm & To2Decs(p1Now.ConsumedGas.ToString()))
@@ -122,7 +120,7 @@ Public Module MainClassReadoutP1Poort
                 Case eDataServer.ThingSpeak
                     eDestination = eDataServer.Cosm
                     Debug.Print(" Write to ThingSpeak ")
-                    SBPostData.Append("field1=" & (CSng(p1Now.CurrentSolarDeliver * 1000)).ToString() & "&field2=" & (CSng(p1Now.CurrentConsumingElectra * 1000)).ToString)
+                    SBPostData.Append("field1=" & (p1Now.CurrentSolarDeliver * 1000).ToString() & "&field2=" & (p1Now.CurrentConsumingElectra * 1000).ToString)
                     SBPostData.Append("&field3=" & To2Decs(fltSolarToday.ToString()) & "&field4=" & To2Decs(fltElectraToday.ToString()))
                     SBPostData.Append("&field5=" & To2Decs((fltSolarToday - P1Historic.SolarToday).ToString()))
                     SBPostData.Append("&field6=" & To2Decs((fltElectraToday - P1Historic.ElectraToday).ToString()) & "&field7=" & To2Decs((p1Now.ConsumedGas - P1Historic.GasToday).ToString()))
@@ -216,11 +214,11 @@ Public Module MainClassReadoutP1Poort
                 If Not (Directory.Exists(strPathName)) Then
                     Directory.CreateDirectory(strPathName)
                 End If
-                Using muisFileStream As New StreamWriter(strFileName, True)
-                    muisFileStream.WriteLine("      Tijd    Zon Nu  Verbr Nu Verbr Hoog Verbr Laag  Zon Hoog  Zon Laag       Gas")
+                Using swLogFile As New StreamWriter(strFileName, True)
+                    swLogFile.WriteLine("      Tijd    Zon Nu  Verbr Nu Verbr Hoog Verbr Laag  Zon Hoog  Zon Laag       Gas")
                 End Using
             End If
-            Using muisFileStream As New StreamWriter(strFileName, True)
+            Using swLogFile As New StreamWriter(strFileName, True)
                 Dim strTemp As String = ""
                 strTemp = PadLeft(p1Now.LastTimeReceivedTelegram.ToString("HH:mm"), 10) & _
                           PadLeft(p1Now.CurrentSolarDeliver.ToString(), 10) & _
@@ -230,7 +228,7 @@ Public Module MainClassReadoutP1Poort
                           PadLeft(p1Now.SolarDeliveryDay.ToString(), 10) & _
                           PadLeft(p1Now.SolarDeliveryNight.ToString(), 10) & _
                           PadLeft(p1Now.ConsumedGas.ToString(), 10)
-                muisFileStream.WriteLine(strTemp)
+                swLogFile.WriteLine(strTemp)
             End Using
 
         Catch ex As Exception
@@ -381,7 +379,6 @@ Public Module MainClassReadoutP1Poort
 
         Private Function ServerRequest(ByVal strRequest As String, ByVal sktServer As Socket) As String
             Dim strTarget As String = ""
-            Dim strReturn As String = ""
             Dim strFilename As String
             Dim strReading() As String
             If strRequest.Length > 5 Then
@@ -628,15 +625,15 @@ Volgende:
 #Region "Serial poort monitor"
     Public Class ReadSerialP1poort
 
-        Private serverThread As Thread = Nothing
+        Private readerThread As Thread = Nothing
 
         Public Sub New()
-            serverThread = New Thread(AddressOf StartReadP1poort)
-            serverThread.Priority = ThreadPriority.Lowest
+            readerThread = New Thread(AddressOf StartReadP1poort)
+            readerThread.Priority = ThreadPriority.Lowest
         End Sub
 
         Public Sub Start()
-            serverThread.Start()
+            readerThread.Start()
         End Sub
 
         Private Sub StartReadP1poort()

@@ -1,6 +1,3 @@
-Imports System.Runtime.InteropServices
-
-<StructLayout(LayoutKind.Sequential)>
 Public Structure P1DecodedTelegramInStructureVars
     Public ConsumedElectraNight As Single
     Public ConsumedElectraDay As Single
@@ -38,7 +35,6 @@ Public Enum eP1
     LastTimeReceivedTelegram
 End Enum
 
-<StructLayout(LayoutKind.Sequential)>
 Public Structure P1Historic
     Public ElectraToday As Single
     Public GasToday As Single
