@@ -78,10 +78,10 @@ Public Module MainClassReadoutP1Poort
         WriteToDataServers = 12
     End Enum
 
-    Public Pin_D13 As New InterruptPort(CType(18, Cpu.Pin), False, Port.ResistorMode.Disabled, Microsoft.SPOT.Hardware.Port.InterruptMode.InterruptEdgeLevelHigh) 'Digital pin D13
+    Public Pin_D13 As New InterruptPort(Pins.GPIO_PIN_D13, False, Port.ResistorMode.Disabled, Microsoft.SPOT.Hardware.Port.InterruptMode.InterruptEdgeLevelHigh) 'Digital pin D13
     Public soPulseMeter As SOpulseMeter
 
-    Private OnboardLed As New OutputPort(CType(55, Cpu.Pin), False) 'Onboard LED
+    Private OnboardLed As New OutputPort(Pins.ONBOARD_LED, False) 'Onboard LED
 
 
     Public Enum eMV
@@ -100,7 +100,7 @@ Public Module MainClassReadoutP1Poort
                              "OpenEnergyMonitor", "OpenEnergyMonitorIntervalInSeconds", "WriteToSDcard", "WriteToSDcardIntervalInSeconds"}
 
     Public mWriteToSDcard As Boolean = True
-    Public mWriteToSDcardIntervalInSeconds As Integer = 300
+    Public mWriteToSDcardIntervalInSeconds As Integer = cnstWriteToSDcardIntervalInSeconds
 
     Public Structure Options
         Dim TimeInterval As Integer
@@ -119,7 +119,7 @@ Public Module MainClassReadoutP1Poort
         For i As eDataServer = eDataServer.Cosm To eDataServer.OpenEnergyMonitor
             arDataServers(i).NextTimeToSend = DateTime.Now.Ticks
             arDataServers(i).SendToServer = True
-            arDataServers(i).TimeInterval = Choose(New Integer() {60, cnstSendToPVoutputIntervalInSeconds, 60, cnstSendToOpenEnergyIntervalInSeconds}, i)
+            arDataServers(i).TimeInterval = Choose(New Integer() {cnstSendToCosmIntervalInSeconds, cnstSendToPVoutputIntervalInSeconds, cnstSendToThingSpeakIntervalInSeconds, cnstSendToOpenEnergyIntervalInSeconds}, i)
             Debug.Print(arDataServers(i).TimeInterval.ToString)
         Next
 
@@ -209,7 +209,7 @@ Public Module MainClassReadoutP1Poort
             End Using
 
         Catch ex As Exception
-            Debug.Print("Error Reading File \sd\NetduinoP1.ini")
+            Debug.Print("Error Reading File " & cnstIniFileName)
             Return False
         End Try
         Return True
@@ -259,7 +259,7 @@ Public Module MainClassReadoutP1Poort
         Static PreviousPulse As DateTime = DateTime.Now.AddHours(-1)
         Try
             OnboardLed.Write(True)
-            Dim WattageNow As Integer = cnstWattageTicks / ((DateTime.Now.Ticks - PreviousPulse.Ticks) / 10000000)  'Just a poor debounce to see if to pulse is valid , sounds a bit weird but measuring is built that way
+            Dim WattageNow As Integer = cnstWattageTicks / ((DateTime.Now.Ticks - PreviousPulse.Ticks) / TimeSpan.TicksPerSecond)  'Just a poor debounce to see if to pulse is valid , sounds a bit weird but measuring is built that way
 
             If WattageNow > 10 AndAlso WattageNow < 5000 Then
                 soPulseMeter.intPulseCount += 1  ' 500w = 1pulse = 1800 Ticks, Heavy load > Less Ticks/Time > More Wattage
@@ -280,11 +280,11 @@ Public Module MainClassReadoutP1Poort
         End Try
     End Sub
 
-    Private Function ValidDataServer(ByVal iData As Integer) As Integer
+    Private Function ValidDataServer(ByVal iFirstServer As Integer) As Integer
         'Which DataServer is next in line to receive Data ?
         Dim NowTicks As Long = DateTime.Now.Ticks
         Dim iNextDataServerToSend As Integer = -1 'Next -1 Means no Server Next for sending 
-        For i As Integer = iData To eDataServer.OpenEnergyMonitor * 2 + 1  'Is a bit tricky , never mind just follow the borders GL
+        For i As Integer = iFirstServer To eDataServer.OpenEnergyMonitor * 2 + 1  'Is a bit tricky , never mind just follow the borders GL
             If i = 0 OrElse i = 4 Then
                 If arDataServers(eDataServer.Cosm).SendToServer AndAlso arDataServers(eDataServer.Cosm).NextTimeToSend <= NowTicks Then
                     iNextDataServerToSend = eDataServer.Cosm
@@ -312,7 +312,7 @@ Public Module MainClassReadoutP1Poort
         Next
 
         If iNextDataServerToSend <> -1 Then 'Calc to time next for sending data to the DataServer is
-            arDataServers(iNextDataServerToSend).NextTimeToSend = NowTicks + arDataServers(iNextDataServerToSend).TimeInterval * 10000000L
+            arDataServers(iNextDataServerToSend).NextTimeToSend = NowTicks + arDataServers(iNextDataServerToSend).TimeInterval * TimeSpan.TicksPerSecond
         End If
 
         Return iNextDataServerToSend
@@ -344,8 +344,6 @@ Public Module MainClassReadoutP1Poort
     Private Sub EnsembleDataAndSendToDataServers()
 
         Static ICurrentDataServerToSend As eDataServer = eDataServer.Cosm
-        Dim slrWattNow As Single = p1Now.SolarDeliveryHighTariff + p1Now.SolarDeliveryLowTariff
-        Dim ElectraWattNow As Single = p1Now.ConsumedElectricityHighTariff + p1Now.ConsumedElectricityLowTariff
 
         Dim sCommand As New StringBuilder
         Dim NextDataServer As Integer = ValidDataServer(If(ICurrentDataServerToSend = eDataServer.OpenEnergyMonitor, 0, ICurrentDataServerToSend + 1)) 'Check for update OpenEnergyMonitor the next server will always be DataServer 0
@@ -543,10 +541,9 @@ Public Module MainClassReadoutP1Poort
         End Sub
 
         Private Function ServerRequest(ByVal strRequest As String, ByVal sktServer As Socket) As String
-            Static NextTimeRunRak As DateTime = DateTime.Now
+            Static dtPassUntil As DateTime = DateTime.Now
             Static strPassedAddress As String = ""
             Dim strRequestCleaned As String = ""
-            Dim strLog As String = ""
             Dim strQuestion As String
 
             If strRequest.Length > 5 Then  'An Request without ... / HTTP 1/1  
@@ -565,14 +562,14 @@ Public Module MainClassReadoutP1Poort
             End If
 
 
-            Dim strWords() As String = strRequestCleaned.Split(CType(":", Char))  'Devide commandline in "words"
+            Dim strWords() As String = strRequestCleaned.Split(":"c)  'Devide commandline in "words"
             Debug.Print("Command received:" & strWords(0))
 
 
             Dim strClientAddress As String = CType(sktServer.RemoteEndPoint, IPEndPoint).Address.ToString
-            If DateTime.Now > NextTimeRunRak OrElse strClientAddress <> strPassedAddress Then
+            If DateTime.Now > dtPassUntil OrElse strClientAddress <> strPassedAddress Then
                 If strWords(0) = cnstPasswordForWebServer Then
-                    NextTimeRunRak = DateTime.Now.AddMinutes(5)
+                    dtPassUntil = DateTime.Now.AddMinutes(5)
                     strPassedAddress = strClientAddress
                     Return Message("Pass correct, 5 minutes remaining")
                 Else
@@ -586,7 +583,7 @@ Public Module MainClassReadoutP1Poort
                 Case "config" 'Setup variables, it's a simple version without error checking 
                     strQuestion = "Command : Config, "
 
-                    strQuestion &= "File \sd\NetduinoP1.ini"
+                    strQuestion &= "File " & cnstIniFileName
 
                     If strWords.Length = 3 Then
 
@@ -735,7 +732,7 @@ Public Module MainClassReadoutP1Poort
 
                 Case Else
 
-                    Dim boolDescriptionBool As String = " : True or False<br />"
+                    Dim strDescriptionBool As String = " : True or False<br />"
                     Dim strDescriptionConfig As String = "Config : "
 
                     Return Message("Unknown Command: " & strWords(0) & _
@@ -747,15 +744,15 @@ Public Module MainClassReadoutP1Poort
                                     "Delete : [Path\FileName]<br />" & _
                                     "Now<br /><br />" & _
                                     "Config<br />" & _
-                                    strDescriptionConfig & mv(eMV.Cosm) & boolDescriptionBool & _
+                                    strDescriptionConfig & mv(eMV.Cosm) & strDescriptionBool & _
                                     strDescriptionConfig & mv(eMV.CosmInterval) & " : 15 to xxxx  Seconds<br />" & _
-                                    strDescriptionConfig & mv(eMV.OpenEnergyMonitor) & boolDescriptionBool & _
+                                    strDescriptionConfig & mv(eMV.OpenEnergyMonitor) & strDescriptionBool & _
                                     strDescriptionConfig & mv(eMV.OpenEnergyMonitorInterval) & " : 15 to xxxx  Seconds<br />" & _
-                                    strDescriptionConfig & mv(eMV.PVoutput) & boolDescriptionBool & _
+                                    strDescriptionConfig & mv(eMV.PVoutput) & strDescriptionBool & _
                                     strDescriptionConfig & mv(eMV.PVoutputInterval) & " : 15 to xxxx  Seconds<br />" & _
-                                    strDescriptionConfig & mv(eMV.ThingSpeak) & boolDescriptionBool & _
+                                    strDescriptionConfig & mv(eMV.ThingSpeak) & strDescriptionBool & _
                                     strDescriptionConfig & mv(eMV.ThingSpeakInterval) & " : 15 to xxxx  Seconds<br />" & _
-                                    strDescriptionConfig & mv(eMV.WriteToSDcard) & boolDescriptionBool & _
+                                    strDescriptionConfig & mv(eMV.WriteToSDcard) & strDescriptionBool & _
                                     strDescriptionConfig & mv(eMV.WriteToSDcardIntervalInSeconds) & " : 30 to xxxx Seconds<br />")
 
 
@@ -790,7 +787,7 @@ Public Module MainClassReadoutP1Poort
         End Function
 
         Private Function ReadIniFile() As String
-            Dim strail As String = ""
+            Dim strIniLines As String = ""
             Dim strline As String
             Try
                 If readNetduinoConfig() Then
@@ -798,14 +795,14 @@ Public Module MainClassReadoutP1Poort
                         Do While True
                             strline = objReader.ReadLine()
                             If strline Is Nothing Then Exit Do
-                            strail &= "<br />" & strline
+                            strIniLines &= "<br />" & strline
 
                         Loop
 
                     End Using
 
                 End If
-                Return strail
+                Return strIniLines
             Catch ex As Exception
                 Return ""
             End Try
@@ -920,9 +917,9 @@ Public Module MainClassReadoutP1Poort
 
             sSocket.Close()
 
-            Dim Retval As New TimeSpan(milliSeconds * TimeSpan.TicksPerMillisecond)
+            Dim dateTimeSpan As New TimeSpan(milliSeconds * TimeSpan.TicksPerMillisecond)
             Dim Tijd As New DateTime(1900, 1, 1)
-            Tijd += Retval
+            Tijd += dateTimeSpan
             ' Day Saving Time 
             If (Tijd.Month < 3) OrElse (Tijd.Month > 10) Then 'Are the Months Jan,Feb,Nov,Dec
                 Return Tijd.AddHours(1)

@@ -11,17 +11,17 @@ Imports System.Text
 ''' </summary>
 Public Class ReadSerialP1poort
 
-    Dim serverThread As New Threading.Thread(AddressOf StartReadP1poort)
+    Dim readerThread As New Threading.Thread(AddressOf StartReadP1poort)
 
     Public Sub New()
 
-        serverThread.Priority = Threading.ThreadPriority.Lowest
+        readerThread.Priority = Threading.ThreadPriority.Lowest
 
     End Sub
 
     Public Sub Start()
 
-        Me.serverThread.Start()
+        Me.readerThread.Start()
 
     End Sub
 
