@@ -27,7 +27,7 @@ Public Class RunningProgram003Tests
         P = program
     End Sub
 
-    ''' <summary>The build issue's proof of the harness: started as a user starts it, fed through COM2.</summary>
+    ''' <summary>Started as a user starts it, fed through COM2.</summary>
     <Fact>
     Public Sub TestCommandAnswersTheValuesOfTheTelegramWrittenIntoCom2()
         Dim answer As String = ""
