@@ -1,6 +1,6 @@
 ' Stand-in for the Netduino Plus board's own members that this project calls (see Spot.vb and
-' README, "Stand-ins"). Pin numbers that the code spells out keep their values (D13 is 18, the
-' onboard LED 55); the other digital pins take their own number, A0 is 14.
+' README, "Stand-ins"). D13 and the onboard LED keep the board's numbers (18 and 55); the other
+' digital pins take their own number, A0 is 14.
 Imports Microsoft.SPOT.Hardware
 
 Namespace Global.SecretLabs.NETMF.Hardware
