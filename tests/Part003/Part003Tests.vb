@@ -130,13 +130,12 @@ Public Class Rules003Tests
     Public Sub AnUploadThatIsRefusedLeavesNoSocketOpen()
         Dim before As Integer = Directory.GetFileSystemEntries("/proc/self/fd").Length
         ' Both hosts refuse, so that no upload of this process reaches the log that the running program's tests read.
-        WithRefusingHost("api.thingspeak.com",
-                         Sub() WithRefusingHost("api.pachube.com",
-                                                Sub()
-                                                    For i As Integer = 1 To 40
-                                                        Invoke(Program, Nothing, "EnsembleDataAndSendToDataServers")
-                                                    Next
-                                                End Sub))
+        WithRefusingHosts({"api.thingspeak.com", "api.pachube.com"},
+                          Sub()
+                              For i As Integer = 1 To 40
+                                  Invoke(Program, Nothing, "EnsembleDataAndSendToDataServers")
+                              Next
+                          End Sub)
         Assert.InRange(Directory.GetFileSystemEntries("/proc/self/fd").Length - before, -10, 4)
     End Sub
 

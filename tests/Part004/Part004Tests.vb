@@ -169,7 +169,7 @@ Public Class Rules004Tests
         For i As Integer = 0 To 3
             MainClassReadoutP1Poort.arDataServers(i) = New MainClassReadoutP1Poort.Options With {.SendToServer = i = eDataServer.ThingSpeak, .TimeInterval = 60}
         Next
-        WithRefusingHost("thingspeak.com", Sub() Invoke(Program, Nothing, "EnsembleDataAndSendToDataServers"))
+        WithRefusingHosts({"thingspeak.com"}, Sub() Invoke(Program, Nothing, "EnsembleDataAndSendToDataServers"))
         Assert.True(MainClassReadoutP1Poort.arDataServers(eDataServer.ThingSpeak).SendToServer)
         Assert.True(MainClassReadoutP1Poort.arDataServers(eDataServer.ThingSpeak).NextTimeToSend > DateTime.Now.AddSeconds(50).Ticks)
     End Sub

@@ -48,10 +48,14 @@ Public Module Harness
         End Using
     End Function
 
-    ''' <summary>Runs the action while the host name points at 127.0.0.3, where nothing listens.</summary>
-    Public Sub WithRefusingHost(ByVal host As String, ByVal action As Action)
+    ''' <summary>Runs the action while the host names point at 127.0.0.3, where nothing listens.</summary>
+    Public Sub WithRefusingHosts(ByVal names() As String, ByVal action As Action)
         Dim hosts As String = File.ReadAllText("/etc/hosts")
-        File.WriteAllText("/etc/hosts", "127.0.0.3 " & host & vbLf & hosts.Replace(" " & host & " ", " "))
+        Dim others As String = hosts
+        For Each name As String In names
+            others = others.Replace(" " & name & " ", " ")
+        Next
+        File.WriteAllText("/etc/hosts", "127.0.0.3 " & String.Join(" ", names) & vbLf & others)
         Try
             action()
         Finally
